@@ -1,0 +1,8 @@
+Namespace LibLorbeto.Globals
+Public Module modXMLGlobal
+    ''' <summary>
+    ''' One clsXml instance shared by every caller of this module.
+    ''' </summary>
+    Public cXMl As New LibLorbeto.XMLClasses.clsXml
+End Module
+End Namespace

@@ -1,0 +1,5 @@
+Namespace LibLorbeto.XMLClasses
+Public Class clsIndex
+    Private ID As Integer
+End Class
+End Namespace

@@ -1,0 +1,45 @@
+Namespace LibLorbeto
+Public Class clsBaseKeyWithArrays
+    Inherits XMLKey.clsBaseKey
+
+    Friend mvarAKAArray() As String
+
+    Private Property mvarAKA As String
+        Get
+            Return cFields.Str("AKA", "")
+        End Get
+        Set(value As String)
+            cFields.Str("AKA", "") = value
+        End Set
+    End Property
+
+    Public Sub New(RecordName As String)
+        MyBase.New(RecordName)
+    End Sub
+
+    ''' <summary>
+    ''' Returns {""} rather than Nothing when AKA has never been set through the property.
+    ''' </summary>
+    Public ReadOnly Property AKAArray As String()
+        Get
+            If mvarAKAArray Is Nothing Then
+                Return {""}
+            Else
+                Return mvarAKAArray
+            End If
+        End Get
+    End Property
+
+    Public Property AKA As String
+        Get
+            Return mvarAKA
+        End Get
+        Set(value As String)
+            mvarAKA = value
+            ' AKA is stored as one semicolon-separated field. Empty entries are dropped, e.g.
+            ' "a;;b" gives {"a","b"}.
+            mvarAKAArray = mvarAKA.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
+        End Set
+    End Property
+End Class
+End Namespace

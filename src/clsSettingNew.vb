@@ -1,0 +1,95 @@
+Imports System.Xml.Serialization
+Imports LibLorbeto.Globals
+Namespace LibLorbeto
+Public Class clsSettingNew(Of t)
+
+    Public Key As String
+    ''' <summary>
+    ''' Untyped, so it holds an Object. Its runtime type, not t, decides how CreateFromXML parses
+    ''' the value.
+    ''' </summary>
+    Private mvarValue
+
+    Public Property Value As t
+        Get
+            Value = mvarValue
+        End Get
+        Set(value As t)
+            mvarValue = value
+        End Set
+    End Property
+
+    Private strValTag As String = "Val"
+    Private strKeyTag As String = "Key"
+
+    Public Sub New()
+
+        ' A default-constructed setting therefore holds a String, and CreateFromXML reads its
+        ' value as text whatever t is.
+        mvarValue = ""
+
+    End Sub
+
+    Public Sub New(ByVal NewKey As String, ByVal NewValue As t)
+
+        Key = NewKey
+        mvarValue = NewValue
+
+    End Sub
+
+
+    ''' <summary>
+    ''' Before loading, the value must already hold a sample of the wanted type, set through the
+    ''' two-argument constructor. A Nothing value falls through to the text branch. Always returns
+    ''' True.
+    ''' </summary>
+    Public Function CreateFromXML(ByVal XML As String) As Boolean
+        Key = modGlobals.cXML.Extract(XML, strKeyTag)
+
+        If TypeOf mvarValue Is String Then
+            mvarValue = modGlobals.cXML.ExtractString(XML, strValTag)
+        ElseIf TypeOf mvarValue Is Date Then
+            mvarValue = modGlobals.cXML.ExtractDate(XML, strValTag)
+        ElseIf TypeOf mvarValue Is Integer Or TypeOf Value Is Short Then
+            mvarValue = modGlobals.cXML.ExtractInt(XML, strValTag)
+        ElseIf TypeOf mvarValue Is Long Then
+            mvarValue = modGlobals.cXML.ExtractLong(XML, strValTag)
+        ElseIf TypeOf mvarValue Is Double Then
+            mvarValue = modGlobals.cXML.ExtractFloat(XML, strValTag)
+        ElseIf TypeOf mvarValue Is Single Then
+            mvarValue = modGlobals.cXML.ExtractFloat(XML, strValTag)
+        ElseIf TypeOf mvarValue Is Boolean Then
+            mvarValue = modGlobals.cXML.ExtractBool(XML, strValTag)
+        ElseIf TypeOf mvarValue Is System.Drawing.Color Then
+            mvarValue = modGlobals.cXML.ExtractColour(XML, strValTag)
+        Else
+            mvarValue = modGlobals.cXML.ExtractString(XML, strValTag)
+        End If
+
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Returns the key fragment followed by the value fragment.
+    ''' </summary>
+    Public Function DataAsXML() As String
+        Dim strTemp As String = modGlobals.cXML.Enclose(Key, strKeyTag)
+
+        Dim strValue As String = ""
+
+        If TypeOf mvarValue Is String Then
+            strValue = modGlobals.cXML.EncloseString(CStr(mvarValue), strValTag)
+        ElseIf TypeOf mvarValue Is Boolean Then
+            strValue = modGlobals.cXML.EncloseBool(CBool(mvarValue), strValTag)
+        ElseIf TypeOf mvarValue Is Date Then
+            strValue = modGlobals.cXML.EncloseDate(CDate(mvarValue), strValTag)
+        Else
+            strValue = modGlobals.cXML.EncloseString(CStr(mvarValue), strValTag)
+        End If
+
+        Return strTemp & strValue
+
+    End Function
+
+End Class
+End Namespace
