@@ -74,6 +74,33 @@ Partial Public Class clsCollection(Of T)
     End Function
 
     ''' <summary>
+    ''' Adds Item as VB's Collection does: a blank or Nothing key gets one from GenKey, Before or After
+    ''' take a public index or an item already held, and a duplicate key fails.
+    ''' </summary>
+    Public Sub Add(Item As T, Optional Key As String = "", Optional Before As Object = Nothing, Optional After As Object = Nothing)
+        If String.IsNullOrEmpty(Key) Then Key = GenKey()
+        Dim NewItem As New clsItem With {.Key = Key, .Item = Item}
+        If Before IsNot Nothing Then
+            cCol.Insert(PositionOf(Before), NewItem)
+        ElseIf After IsNot Nothing Then
+            cCol.Insert(PositionOf(After) + 1, NewItem)
+        Else
+            cCol.Add(NewItem)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The inner position of a public index, or of the first item equal to Target.
+    ''' </summary>
+    Private Function PositionOf(Target As Object) As Integer
+        If TypeOf Target Is Integer Then Return CInt(Target) - ZBOffset
+        For i As Integer = 0 To cCol.Count - 1
+            If Object.Equals(cCol(i).Item, Target) Then Return i
+        Next
+        Throw New ArgumentException("Item to add before or after is not present")
+    End Function
+
+    ''' <summary>
     ''' Starts at Count + 1 and steps past numeric keys in use, e.g. with 3 items and "4" taken it
     ''' returns "5".
     ''' </summary>

@@ -1087,6 +1087,25 @@ Public Class clsFile
         End If
     End Function
 
+    Private Const IllegalFileChars As String = "\/:*?""<>|"
+
+    ''' <summary>
+    ''' Strips the characters that are illegal in a file name: \ / : * ? " < > |
+    ''' </summary>
+    Public Function RemoveIllegalChars(ByVal Filename As String) As String
+        Return New String(Filename.Where(Function(c) Not IllegalFileChars.Contains(c)).ToArray)
+    End Function
+
+    ''' <summary>
+    ''' The older form of RemoveIllegalChars: one replacement for each illegal character.
+    ''' </summary>
+    Public Function RemoveIllegalCharsOld(ByVal Filename As String) As String
+        For Each c As Char In IllegalFileChars
+            Filename = Filename.Replace(c.ToString, "")
+        Next
+        Return Filename
+    End Function
+
     Public Sub CleanString(ByRef StringToClean As String)
         'obsolete for StripBad function. Does not fix file paths properly!
         ' Replaces " > < | \ / : * ? & , % " and "\" with a space

@@ -1306,8 +1306,8 @@ Public Class clsText
             Throw New Exception("Both strings must contain something")
         End If
 
-        CharsToDelete = strToSearch.Replace(strToFind, "").Length
-        ' The upper bound equals the number of non-overlapping, case-sensitive copies, so the
+        CharsToDelete = Replace(strToSearch, strToFind, "").Length
+        ' The upper bound equals the number of non-overlapping, case-insensitive copies, so the
         ' array has one spare slot that stays 0 and ends the list. For "This is me" and "is": 10
         ' minus 6 is 4, and 4 / 2 is 2, which gives slots for 3, 6 and the trailing 0.
         ReDim intFound(CInt((strToSearch.Length - CharsToDelete) / strToFind.Length))

@@ -71,7 +71,7 @@ Namespace LibLorbeto.Compat
                         colBoundaries.Add(myResult)
                     End If
                 Loop While myResult <> 0
-                If strData.EndsWith(Sep) = False Then colBoundaries.Add(strData.Length - CType(1, Int32))
+                colBoundaries.Add(strData.Length - CType(1, Int32))
 
                 strMe = colBoundaries.Count()
                 If strMe = 0 Then
@@ -88,7 +88,7 @@ Namespace LibLorbeto.Compat
                     '   Trap the final iteration
                     If myIndex < myIndexHS Then
                         strMyString = strData.Substring(myStart, myLength) & ""
-                    ElseIf myStart < strData.Length And myStart > 0 Then
+                    Else
                         strMyString = strData.Substring(myStart) & ""
                     End If
                     If strMyString.Length > 0 Or Not RemoveBlankEntries Then myTmpColSplit.Add(strMyString, "", Nothing, Nothing)
@@ -113,20 +113,10 @@ Namespace LibLorbeto.Compat
 
         End Function
         Public Function Join(ByVal Array() As String, ByVal Sep As String) As String
-            Dim sb As New StringBuilder
-            For Each item In Array
-                sb.Append(item & Sep)
-            Next
-            Return sb.ToString
+            Return String.Join(Sep, Array)
         End Function
         Public Function Join(ByVal Array() As String, ByVal Sep As String, ByVal OmitBlanks As Boolean) As String
-            Dim sb As New StringBuilder
-            For Each item In Array
-                If Not OmitBlanks And item IsNot Nothing Then
-                    sb.Append(item & Sep)
-                End If
-            Next
-            Return sb.ToString
+            Return String.Join(Sep, Array.Where(Function(item) Not OmitBlanks OrElse Not String.IsNullOrEmpty(item)))
         End Function
         Public Function Len(ByVal String1 As String) As Integer
             Return If(String1 Is Nothing, 0, String1.Length())
@@ -190,7 +180,7 @@ Namespace LibLorbeto.Compat
                 Try
                     Dim myTmp As String = ""
                     Dim myChar As String
-                    For myIndex = 1 To String1.Length
+                    For myIndex = If(String1.StartsWith("-"), 2, 1) To String1.Length
                         myChar = Mid(String1, myIndex, 1)
                         If IsNumeric(myChar) Or myChar = "." Then
                             myTmp += myChar
@@ -388,14 +378,6 @@ Namespace LibLorbeto.Compat
 
 #End Region
 
-    End Module
-
-    Public Module modCompatGlobals
-        Public vbTab As String = ControlChars.Tab
-        Public vbCrLf As String = ControlChars.CrLf
-        Public vbCr As String = ControlChars.Cr
-        Public vbLf As Char = ControlChars.Lf
-        Public vbNullString As String = Nothing
     End Module
 
 End Namespace

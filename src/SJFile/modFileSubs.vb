@@ -1,4 +1,3 @@
-Imports LibLorbeto.SJCollection
 Imports System.IO
 
 Namespace LibLorbeto.SJFile

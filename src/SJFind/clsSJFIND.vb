@@ -1,5 +1,4 @@
 Imports System.Text.RegularExpressions
-Imports LibLorbeto.SJCollection
 Imports LibLorbeto.Globals
 
 Namespace LibLorbeto.SJFind

@@ -208,10 +208,10 @@ Public Module modTestSuite
     Private Function RunTestRemovePunctuation() As String
         Dim tmp1 As String = TestStringFancyQuotes
         Dim tmp2 As String = cText.RemoveAllPunctuation(tmp1)
-        Dim tmp3 As String = cText.RemoveAllPunctuation(tmp1)
+        Dim tmp3 As String = cText.RemoveAllPunctuationOld(tmp1)
         Dim strOut As String = GetResults("Remove Punctuation", tmp1, tmp3, tmp2)
         tmp2 = cText.RemoveAllPunctuation(tmp1, "-_")
-        tmp3 = cText.RemoveAllPunctuation(tmp1, "-_")
+        tmp3 = cText.RemoveAllPunctuationOld(tmp1, "-_")
         strOut &= vbNewLine & GetResults("Remove Selected Punctuation", tmp1, tmp3, tmp2)
         Return strOut
     End Function

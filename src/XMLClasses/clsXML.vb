@@ -1689,7 +1689,7 @@ Namespace LibLorbeto.XMLClasses
                 Content = Content.Replace(modCompatGlobals.vbCr, "")
                 Content = Content.Replace(modCompatGlobals.vbLf, "")
 
-                If Content.Contains("?") Then Content = Content.Substring(0, Content.IndexOf("?") - 1)
+                If Content.Contains("?") Then Content = Content.Substring(0, Content.IndexOf("?"))
 
                 bytes = DecodeMime64ToArray(Content)
 

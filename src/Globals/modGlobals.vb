@@ -1,0 +1,19 @@
+Namespace LibLorbeto.Globals
+''' <summary>
+''' The shared instances the library's routines use. The shared clsXml is cXMl in modXMLGlobal.
+''' </summary>
+Public Module modGlobals
+    Public cLog As New clsLog
+    Public cFile As New clsFile
+    Public cText As New clsText
+    ''' <summary>
+    ''' The "VB6" (ANSI, code page 1252) text encoding; the code-pages provider is registered first.
+    ''' </summary>
+    Public VB6TextEncoding As Text.Encoding = CodePage1252()
+
+    Private Function CodePage1252() As Text.Encoding
+        Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
+        Return Text.Encoding.GetEncoding(1252)
+    End Function
+End Module
+End Namespace
