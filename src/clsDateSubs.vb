@@ -237,11 +237,11 @@ Public Class clsDateSubs
     If Not Initialised Then SetupLocale()
 
     Try
-      ' Text that Date.Parse rejects throws here and reaches the caller through the rethrow.
-      TempDate = DateValue(DateToFormat)
+      ' Text that is no date comes back unchanged.
       If Not IsDate(DateToFormat) Then
         Return DateToFormat
       Else
+        TempDate = DateValue(DateToFormat)
         ' Day comes first when the local order puts it before the month, giving 25/12 rather than
         ' 12/25. In a custom format "/" stands for the culture's date separator.
         If mvarMonthField > mvarDayField Then

@@ -42,7 +42,7 @@ Namespace LibLorbeto
                 End If
             End If
             myFunStr = myStr
-            myStr = System.Web.HttpUtility.HtmlEncode(myStr)
+            myStr = System.Web.HttpUtility.HtmlDecode(myStr)
             If myStr.Length = 0 Then myStr = myFunStr
             Return myStr
         End Function

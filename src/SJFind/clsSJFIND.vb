@@ -57,7 +57,7 @@ Public Class clsFind
 
 	Public Function FindAll() As clsCollection(Of clsMatch)
 		StartFrom = 0
-		Loc = 0
+		Loc = -1
 		Len = 0
 		Dim colFound As New clsCollection(Of clsMatch)
 		Do
@@ -73,7 +73,7 @@ Public Class clsFind
 
 	Private Function FindFirst() As Integer
 		StartFrom = 0
-		Loc = 0
+		Loc = -1
 		Len = 0
 		Return DoFind()
 	End Function
@@ -114,10 +114,11 @@ Public Class clsFind
 			End If
 		Else
 			If CurrentFind.Direction = SearchDirection.Forwards Then
-				' Stepping one past the last match index lets overlapping matches be found. A miss
-				' leaves StartFrom at -1, which moves it to the end.
+				' Stepping one past the last match index lets overlapping matches be found; with no
+				' last match (Loc -1) the search starts at StartFrom. A miss leaves StartFrom at -1,
+				' which moves it to the end.
 				If StartFrom >= 0 Then
-					If StartFrom < Content.Length Then
+					If StartFrom < Content.Length And Loc >= 0 Then
 						StartFrom += 1
 					End If
 				Else
