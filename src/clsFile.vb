@@ -93,6 +93,57 @@ Public Class clsFile
         FileExPath = FileOnly(Filename)
     End Function
 
+    Public Function FileModifiedDate(ByVal Filename As String) As Date
+        ' Returns the date the file was last written
+        Try
+            FileModifiedDate = IO.File.GetLastWriteTime(Filename)
+        Catch ex As System.Exception
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+            FileModifiedDate = New Date(0)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The size of a file that another program may still hold open and be writing; 0 on failure.
+    ''' </summary>
+    Public Function FileSizeWhenOpen(ByVal Filename As String) As Long
+        Try
+            Using fs As New FileStream(Filename, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete)
+                Return fs.Length
+            End Using
+        Catch ex As System.Exception
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+            Return 0
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' True when the file exists and no other program holds it open for writing.
+    ''' </summary>
+    Public Function FileIsClosed(ByVal Filename As String) As Boolean
+        Try
+            Using fs As New FileStream(Filename, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                Return True
+            End Using
+        Catch ex As System.Exception
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Copies the file aside as Filename.bak before it is overwritten; a missing file needs no backup.
+    ''' </summary>
+    Public Function MakeBak(ByVal Filename As String) As Boolean
+        Try
+            If Not FileExists(Filename) Then Return False
+            IO.File.Copy(Filename, Filename & ".bak", True)
+            Return True
+        Catch ex As System.Exception
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+            Return False
+        End Try
+    End Function
+
     Public Function FileDate(ByVal Filename As String) As Date
         ' -----------------------------------
         ' Returns date file was saved/created
@@ -559,11 +610,9 @@ Public Class clsFile
             If ex.Length <= 1 Then
                 ExtensionList = "*." & ExtensionList.Trim
             Else
-                ExtensionList = Join(ex, ";*.")
-                ' Mid drops the first character of the joined list. An input starting with "*."
-                ' leaves an empty first entry after the split, so ";*.txt;*.doc" becomes
+                ' Empty entries (an input starting with "*.") are left out: "*.txt;doc" gives
                 ' "*.txt;*.doc".
-                ExtensionList = Mid(ExtensionList, 2) 'Need to have first extension in list
+                ExtensionList = "*." & Join(ex.Where(Function(e) e <> "").ToArray, ";*.")
             End If
             ex = Nothing
         End If
@@ -734,8 +783,8 @@ Public Class clsFile
     Public Function FillFoldersRecursed(ByVal BasePath As String,
                                         ByVal BaseFolder As String,
                                         ByRef Subfolders As clsCollection(Of String)) As Boolean
-        ' Returns collection of all folders or subfolders found, recursing into all subfolders
-        FillFoldersRecursed = LocalFillFolders(BasePath, Subfolders, True)
+        ' Returns collection of all folders or subfolders of BaseFolder (within BasePath) found, recursing into all subfolders
+        FillFoldersRecursed = LocalFillFolders(PathCombine(BasePath, BaseFolder), Subfolders, True)
     End Function
 
     Public Function FillFoldersRecursed(ByVal BasePath As String,
@@ -1136,6 +1185,24 @@ Public Class clsFile
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Function form of CleanString.
+    ''' </summary>
+    Public Function CleanStringF(ByVal StringToClean As String) As String
+        CleanString(StringToClean)
+        Return StringToClean
+    End Function
+
+    ''' <summary>
+    ''' The path without its drive: "C:\Docs\a.txt" gives "\Docs\a.txt"; a path with no drive is unchanged.
+    ''' </summary>
+    Public Function RemoveDrive(ByVal PathWithDrive As String) As String
+        If PathWithDrive.Length >= 2 AndAlso PathWithDrive(1) = ":" AndAlso Char.IsLetter(PathWithDrive(0)) Then
+            Return PathWithDrive.Substring(2)
+        End If
+        Return PathWithDrive
+    End Function
+
     Public Function ExtOnly(ByVal Filename As String) As String
         ' returns extention WITHOUT period since .NET adds it to GetExtension
         Dim Extension As String = ""
@@ -1180,6 +1247,15 @@ Public Class clsFile
             ReadUnicodeForced = False
             cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Function form of ReadUnicodeForced: the file's text, or "" when it can't be read.
+    ''' </summary>
+    Public Function ReadUnicodeForcedF(ByVal Filename As String) As String
+        Dim TextString As String = ""
+        ReadUnicodeForced(Filename, TextString)
+        Return TextString
     End Function
 
     Public Function ReadAsciiForced(ByVal Filename As String,
@@ -1258,6 +1334,19 @@ Public Class clsFile
             cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' Appends TextString and a line break to a UTF-8 file, creating it when missing.
+    ''' </summary>
+    Public Function AppendToUnicodeFile(ByVal Filename As String, ByVal TextString As String) As Boolean
+        Try
+            IO.File.AppendAllText(Filename, TextString & vbCrLf, System.Text.Encoding.UTF8)
+            Return True
+        Catch ex As System.Exception
+            cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
+            Return False
+        End Try
     End Function
 
     Public Function FileExistsRecursed(ByVal Folder As String, ByVal Filename As String) As Boolean

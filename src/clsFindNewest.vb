@@ -69,10 +69,10 @@ Public Class clsFindNewest
             For Each strItem In colSeenFiles
                 If strBest = "" Then
                     strBest = strItem
-                    BestDate = cFile.FileCreateDate(IO.Path.Combine(strImportFolder, strBest))
-                ElseIf cFile.FileCreateDate(IO.Path.Combine(strImportFolder, strItem)) > BestDate Then
+                    BestDate = cFile.FileDate(IO.Path.Combine(strImportFolder, strBest))
+                ElseIf cFile.FileDate(IO.Path.Combine(strImportFolder, strItem)) > BestDate Then
                     strBest = strItem
-                    BestDate = cFile.FileCreateDate(IO.Path.Combine(strImportFolder, strBest))
+                    BestDate = cFile.FileDate(IO.Path.Combine(strImportFolder, strBest))
                 End If
             Next strItem
 
@@ -118,10 +118,10 @@ Public Class clsFindNewest
             For Each strItem In colSeenFiles
                 If strBest = "" Then
                     strBest = strItem
-                    BestDate = cFile.FileCreateDate(IO.Path.Combine(strImportFolder, strBest))
-                ElseIf cFile.FileCreateDate(IO.Path.Combine(strImportFolder, strItem)) > BestDate Then
+                    BestDate = cFile.FileDate(IO.Path.Combine(strImportFolder, strBest))
+                ElseIf cFile.FileDate(IO.Path.Combine(strImportFolder, strItem)) > BestDate Then
                     strBest = strItem
-                    BestDate = cFile.FileCreateDate(IO.Path.Combine(strImportFolder, strBest))
+                    BestDate = cFile.FileDate(IO.Path.Combine(strImportFolder, strBest))
                 End If
             Next strItem
 

@@ -324,7 +324,7 @@ Public Class clsLang
                 strPathAndFile = IO.Path.Combine(LanguagesFolder, colLanguageFiles.Item(iCandidate))
 
                 ' ** Read the next language file...
-                fInFile = cFile.OpenExistingFileAuto(strPathAndFile)
+                fInFile = cFile.OpenAutoFile(strPathAndFile)
 
                 ' ** Find its language name... (the first row in the text file with the language name in it)
                 blnFound = False

@@ -217,7 +217,8 @@ Public Class clsUnZip
                 Try
                     ff = EntryTargetPath(strDest, entry.FullName)
                     cFile.MkMissingDir(cFile.PathOnly(ff))
-                    entry.ExtractToFile(ff, True)
+                    ' A folder entry ("docs/") has no name and only needs its folder.
+                    If entry.Name <> "" Then entry.ExtractToFile(ff, True)
                 Catch ex As Exception
                     Throw
 

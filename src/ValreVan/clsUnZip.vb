@@ -231,7 +231,8 @@ Namespace LibLorbeto.ValreVan
                         ' on disk.
                         Dim strNewFileNameWithPath As String = EntryPathInDest(strDest, oEntry.FullName)
                         cFile.MkMissingDir(cFile.PathOnly(strNewFileNameWithPath))
-                        ZipFileExtensions.ExtractToFile(oEntry, strNewFileNameWithPath, True)
+                        ' A folder entry ("docs/") has no name and only needs its folder.
+                        If oEntry.Name <> "" Then ZipFileExtensions.ExtractToFile(oEntry, strNewFileNameWithPath, True)
                     Catch
                         Throw
                     End Try
