@@ -18,14 +18,15 @@ Public Class clsBaseKeyWithArrays
     End Sub
 
     ''' <summary>
-    ''' Returns {""} rather than Nothing when AKA has never been set through the property.
+    ''' Returns {""} rather than Nothing when AKA is empty; it is split from the stored field, so a loaded
+    ''' record has its aliases too.
     ''' </summary>
     Public ReadOnly Property AKAArray As String()
         Get
-            If mvarAKAArray Is Nothing Then
+            If mvarAKA = "" Then
                 Return {""}
             Else
-                Return mvarAKAArray
+                Return mvarAKA.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
             End If
         End Get
     End Property

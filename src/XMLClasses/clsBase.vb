@@ -15,14 +15,14 @@ Public MustInherit Class clsBase
     ''' <summary>
     ''' MarkForDelete is never written to XML or reset by BaseClear, so it lives only in memory.
     ''' </summary>
-    Public Property MarkForDelete() As Boolean
+    Public Property MarkForDelete() As Boolean Implements clsBaseIface.MarkForDelete
 
 
     Public Overrides Function ToString() As String
         Return Title
     End Function
 
-    Public Sub BaseClear()
+    Public Sub BaseClear() Implements clsBaseIface.BaseClear
 
         mvarTags = ""
         ' Assigning Nothing to a value type gives its default, so Unused becomes False and ID and
@@ -73,7 +73,7 @@ Public MustInherit Class clsBase
     End Property
 
 
-    Public Property Unused() As Boolean
+    Public Property Unused() As Boolean Implements clsBaseIface.Unused
         Get
             Return mvarUnused
         End Get
@@ -82,7 +82,7 @@ Public MustInherit Class clsBase
         End Set
     End Property
 
-    Public Property Invisible() As Boolean
+    Public Property Invisible() As Boolean Implements clsBaseIface.Invisible
         Get
             Return mvarInvisible
         End Get
@@ -91,7 +91,7 @@ Public MustInherit Class clsBase
         End Set
     End Property
 
-    Public ReadOnly Property SplitTags As String()
+    Public ReadOnly Property SplitTags As String() Implements clsBaseIface.SplitTags
         Get
             ' Without a ";" the whole string is the only element, even when it is empty, so ""
             ' gives {""}. With one, empty parts are dropped, so "a;;b" gives {"a","b"}.
@@ -103,7 +103,7 @@ Public MustInherit Class clsBase
         End Get
     End Property
 
-    Public Property Tags() As String
+    Public Property Tags() As String Implements clsBaseIface.Tags
         Get
             Return mvarTags
         End Get
@@ -112,7 +112,7 @@ Public MustInherit Class clsBase
         End Set
     End Property
 
-    Public Property SortOrder() As Integer
+    Public Property SortOrder() As Integer Implements clsBaseIface.SortOrder
         Get
             Return mvarSortOrder
         End Get
@@ -136,7 +136,7 @@ Public MustInherit Class clsBase
         End Get
     End Property
 
-    Public Property AKA() As String
+    Public Property AKA() As String Implements clsBaseIface.AKA
         Get
             Return mvarAKA
         End Get
@@ -158,7 +158,7 @@ Public MustInherit Class clsBase
         End Set
     End Property
 
-    Public ReadOnly Property AKAArray() As String()
+    Public ReadOnly Property AKAArray() As String() Implements clsBaseIface.AKAArray
         Get
             ' Callers always get at least one element; before AKA is set this is {""}.
             If mvarAKAArray Is Nothing Then
@@ -179,7 +179,7 @@ Public MustInherit Class clsBase
         End Get
     End Property
 
-    Public Property ImageFile() As String
+    Public Property ImageFile() As String Implements clsBaseIface.ImageFile
         Get
             Return mvarImageFile
         End Get
@@ -187,7 +187,7 @@ Public MustInherit Class clsBase
             mvarImageFile = value
         End Set
     End Property
-    Public Property DescText() As String
+    Public Property DescText() As String Implements clsBaseIface.DescText
         Get
             Return mvarDesc
         End Get
@@ -195,7 +195,7 @@ Public MustInherit Class clsBase
             mvarDesc = value
         End Set
     End Property
-    Public Property Notes() As String
+    Public Property Notes() As String Implements clsBaseIface.Notes
         Get
             Return mvarNotes
         End Get
@@ -204,7 +204,7 @@ Public MustInherit Class clsBase
         End Set
     End Property
 
-    Public Function HasNote() As Boolean
+    Public Function HasNote() As Boolean Implements clsBaseIface.HasNote
         ' Whitespace-only notes count as none, the same test BaseDataAsXML uses to leave Notes
         ' out.
         If IsNullOrWhiteSpace(mvarNotes) Then
@@ -214,7 +214,7 @@ Public MustInherit Class clsBase
         End If
     End Function
 
-    Public Function PassesTagFilter(TagFilter As String) As Boolean
+    Public Function PassesTagFilter(TagFilter As String) As Boolean Implements clsBaseIface.PassesTagFilter
         ' A blank or whitespace filter lets every record through.
         If IsNullOrWhiteSpace(TagFilter) Then
             Return True
@@ -268,7 +268,7 @@ Public MustInherit Class clsBase
         End Set
     End Property
 
-    Public Function BaseDataAsXML() As String
+    Public Function BaseDataAsXML() As String Implements clsBaseIface.BaseDataAsXML
         Dim strXML As String = ""
         Dim sbXML As New StringBuilder
         ' Each element has its own Try, so one failure is logged and the remaining elements are
@@ -402,7 +402,7 @@ Public MustInherit Class clsBase
     Public mvarRoles As String = ""
     Friend mvarRolesArray() As String
 
-    Public Function BaseCreateFromXML(XMLData As String) As Boolean
+    Public Function BaseCreateFromXML(XMLData As String) As Boolean Implements clsBaseIface.BaseCreateFromXML
 
         ' Clearing first stops values left from an earlier load from surviving when the XML lacks
         ' them.
@@ -414,6 +414,7 @@ Public MustInherit Class clsBase
             mvarID = cXML.ExtractInt(XMLData, "ID")
             mvarUnused = cXML.ExtractBool(XMLData, "Unused")
             mvarInvisible = cXML.ExtractBool(XMLData, "Invisible")
+            mvarSortOrder = cXML.ExtractInt(XMLData, "SortOrder")
 
             mvarTITLE = cXML.ExtractCData(XMLData, "Title")
             mvarDesc = cXML.ExtractCData(XMLData, "Desc")
@@ -448,15 +449,15 @@ Public MustInherit Class clsBase
     ''' <summary>
     ''' Saved is also raised by Save, with the same ID.
     ''' </summary>
-    Public Sub TriggerSaveEvent()
+    Public Sub TriggerSaveEvent() Implements clsBaseIface.TriggerSaveEvent
         RaiseEvent Saved(mvarID)
     End Sub
 
-    Public Sub TriggerChangeEvent()
+    Public Sub TriggerChangeEvent() Implements clsBaseIface.TriggerChangeEvent
         RaiseEvent Changed(mvarID)
     End Sub
 
-    Public Sub Save()
+    Public Sub Save() Implements clsBaseIface.Save
         RaiseEvent Saved(mvarID)
     End Sub
 

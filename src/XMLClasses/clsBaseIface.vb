@@ -6,6 +6,8 @@ Namespace LibLorbeto.XMLClasses
 Public Interface clsBaseIface
     Property ID As Integer
     Property Title As String
+    Property Name As String
+    Property MarkForDelete As Boolean
     Property Unused As Boolean
     Property Invisible As Boolean
     Property Tags As String

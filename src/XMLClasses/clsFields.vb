@@ -37,6 +37,12 @@ Public Class clsFields
         End Get
     End Property
 
+    Public ReadOnly Property Count As Integer
+        Get
+            Return colFields.Count
+        End Get
+    End Property
+
     Public ReadOnly Property HasData As Boolean
         Get
             If (colFields.Count + colCollectionNames.Count) > 0 Then Return True Else Return False
@@ -51,7 +57,7 @@ Public Class clsFields
         If colFields.Contains(strKey) Then colFields.Remove(strKey)
     End Sub
 
-    Public Property Bool(ByVal Name As String, Optional ByVal DefaultValue As Boolean = False) As Boolean
+    Default Public Property Bool(ByVal Name As String, Optional ByVal DefaultValue As Boolean = False) As Boolean
         Get
             Dim strTest As String = Field(Name)
             If strTest = "" Or strTest = "0" Then
@@ -231,15 +237,10 @@ Public Class clsFields
         Try
             Dim col As clsCollection(Of String) = Me.Collection(CollectionName)
             Dim iIndex As Integer = IndexInCollection(col, Value)
+            ' List items are kept in their collection, not in Fields.
             If iIndex >= 0 Then
-                ' The item is removed only when a field with this generated name exists in Fields.
-                ' Otherwise the collection is unchanged and False is returned.
-                Dim strName As String = CollectionName & ColSuffix & CStr(iIndex)
-                If colFields.Contains(strName) Then
-                    colFields.Remove(strName)
-                    col.Remove(iIndex)
-                    ans = True
-                End If
+                col.Remove(iIndex)
+                ans = True
             End If
         Catch ex As Exception
             Throw ex
@@ -343,9 +344,9 @@ Public Class clsFields
 
     Private Function ExtractCollectionName(ByVal strFieldName As String) As String
         Try
-            ' Takes the text before the first underscore, so "Tags_COLVAR_2" gives "Tags". With no
-            ' underscore, Substring throws and "" is returned.
-            Return strFieldName.Substring(0, strFieldName.IndexOf("_"))
+            ' Takes the text before the suffix, so "My_Tags_COLVAR_2" gives "My_Tags". With no
+            ' suffix, Substring throws and "" is returned.
+            Return strFieldName.Substring(0, strFieldName.IndexOf(ColSuffix))
         Catch ex As Exception
             Return ""
         End Try

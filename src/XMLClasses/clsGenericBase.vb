@@ -106,7 +106,7 @@ Public Class clsGenericBase(Of t As {clsBaseIface, New})
     ''' <remarks></remarks>
     Public ReadOnly Property ByIndex(Index As Integer) As t
         Get
-            If Index < 0 Or Index > Count Then
+            If Index < 1 Or Index > Count Then
                 Return cBlank
             Else
                 Return colData(Index)
@@ -517,8 +517,8 @@ Public Class clsGenericBase(Of t As {clsBaseIface, New})
             Dim obj1 As t, obj2 As t
             Dim i As Integer = colObjects.FirstIndex
             ' Each pass swaps an out-of-order neighbour pair by removing the later item and
-            ' reinserting it before position j. Passes repeat until one makes no swap. The next
-            ' pass starts at the last swap position rather than at the front.
+            ' reinserting it before position j. Passes repeat from the front until one makes no
+            ' swap.
             Do
                 bSorted = True
                 For j As Integer = i To colObjects.LastIndex - 1
@@ -530,9 +530,7 @@ Public Class clsGenericBase(Of t As {clsBaseIface, New})
                         ' If reinsertion fails, the item is appended so it is not lost. The method
                         ' then returns False with the collection only partly sorted and the sort
                         ' orders not renumbered.
-                        If Inserted(obj2, j) Then
-                            i = j
-                        Else
+                        If Not Inserted(obj2, j) Then
                             Added(obj2)
                             cLog.AddAction("Error while sorting - could not put " & obj2.Title & " back.")
                             Return False
@@ -575,9 +573,7 @@ Public Class clsGenericBase(Of t As {clsBaseIface, New})
                     If obj2.Title < obj1.Title Then
                         bSorted = False
                         RemoveByID(obj2.ID)
-                        If Inserted(obj2, j) Then
-                            i = j
-                        Else
+                        If Not Inserted(obj2, j) Then
                             Added(obj2)
                             cLog.AddAction("Error while sorting - could not put " & obj2.Title & " back.")
                             Return bSuccess

@@ -28,13 +28,13 @@ Public MustInherit Class clsBaseKey
 
     Public Property ObjectName As String Implements IBaseKey.ObjectName
 
-    Public ReadOnly Property OpenTag As String
+    Public ReadOnly Property OpenTag As String Implements IBaseKey.OpenTag
         Get
             Return Globals.cXML.CreateOpenTag(Me.ObjectName)
         End Get
     End Property
 
-    Public ReadOnly Property CloseTag As String
+    Public ReadOnly Property CloseTag As String Implements IBaseKey.CloseTag
         Get
             Return Globals.cXML.CreateCloseTag(Me.ObjectName)
         End Get
@@ -168,6 +168,9 @@ Public MustInherit Class clsBaseKey
     Public Function BaseCreateFromXML(XMLData As String) As Boolean Implements IBaseKey.BaseCreateFromXML
         mvarKey = cXML.Extract(XMLData, "Key")
         ID_Compat = cXML.ExtractInt(XMLData, "ID")
+        ' Fields first: Name, a fallback for the key, is one of them.
+        cFields.CreateFromXML(XMLData, True)
+        cValues.CreateFromXML(XMLData, True)
 
         Dim CTitle As String = cXML.ExtractCData(XMLData, "Title")
 
@@ -192,8 +195,6 @@ Public MustInherit Class clsBaseKey
             Throw New Exception("Key is blank in BaseCreateFromXML " & Me.ObjectName)
         End If
 
-        cFields.CreateFromXML(XMLData, True)
-        cValues.CreateFromXML(XMLData, True)
         Return True
     End Function
 
