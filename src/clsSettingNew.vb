@@ -44,26 +44,26 @@ Public Class clsSettingNew(Of t)
     ''' True.
     ''' </summary>
     Public Function CreateFromXML(ByVal XML As String) As Boolean
-        Key = modGlobals.cXML.Extract(XML, strKeyTag)
+        Key = modXMLGlobal.cXML.Extract(XML, strKeyTag)
 
         If TypeOf mvarValue Is String Then
-            mvarValue = modGlobals.cXML.ExtractString(XML, strValTag)
+            mvarValue = modXMLGlobal.cXML.ExtractString(XML, strValTag)
         ElseIf TypeOf mvarValue Is Date Then
-            mvarValue = modGlobals.cXML.ExtractDate(XML, strValTag)
+            mvarValue = modXMLGlobal.cXML.ExtractDate(XML, strValTag)
         ElseIf TypeOf mvarValue Is Integer Or TypeOf Value Is Short Then
-            mvarValue = modGlobals.cXML.ExtractInt(XML, strValTag)
+            mvarValue = modXMLGlobal.cXML.ExtractInt(XML, strValTag)
         ElseIf TypeOf mvarValue Is Long Then
-            mvarValue = modGlobals.cXML.ExtractLong(XML, strValTag)
+            mvarValue = modXMLGlobal.cXML.ExtractLong(XML, strValTag)
         ElseIf TypeOf mvarValue Is Double Then
-            mvarValue = modGlobals.cXML.ExtractFloat(XML, strValTag)
+            mvarValue = modXMLGlobal.cXML.ExtractFloat(XML, strValTag)
         ElseIf TypeOf mvarValue Is Single Then
-            mvarValue = modGlobals.cXML.ExtractFloat(XML, strValTag)
+            mvarValue = modXMLGlobal.cXML.ExtractFloat(XML, strValTag)
         ElseIf TypeOf mvarValue Is Boolean Then
-            mvarValue = modGlobals.cXML.ExtractBool(XML, strValTag)
+            mvarValue = modXMLGlobal.cXML.ExtractBool(XML, strValTag)
         ElseIf TypeOf mvarValue Is System.Drawing.Color Then
-            mvarValue = modGlobals.cXML.ExtractColour(XML, strValTag)
+            mvarValue = modXMLGlobal.cXML.ExtractColour(XML, strValTag)
         Else
-            mvarValue = modGlobals.cXML.ExtractString(XML, strValTag)
+            mvarValue = modXMLGlobal.cXML.ExtractString(XML, strValTag)
         End If
 
         Return True
@@ -73,18 +73,19 @@ Public Class clsSettingNew(Of t)
     ''' Returns the key fragment followed by the value fragment.
     ''' </summary>
     Public Function DataAsXML() As String
-        Dim strTemp As String = modGlobals.cXML.Enclose(Key, strKeyTag)
+        Dim strTemp As String = modXMLGlobal.cXML.Enclose(Key, strKeyTag)
 
         Dim strValue As String = ""
 
         If TypeOf mvarValue Is String Then
-            strValue = modGlobals.cXML.EncloseString(CStr(mvarValue), strValTag)
+            strValue = modXMLGlobal.cXML.EncloseString(CStr(mvarValue), strValTag)
         ElseIf TypeOf mvarValue Is Boolean Then
-            strValue = modGlobals.cXML.EncloseBool(CBool(mvarValue), strValTag)
+            strValue = modXMLGlobal.cXML.EncloseBool(CBool(mvarValue), strValTag)
         ElseIf TypeOf mvarValue Is Date Then
-            strValue = modGlobals.cXML.EncloseDate(CDate(mvarValue), strValTag)
+            strValue = modXMLGlobal.cXML.EncloseDate(CDate(mvarValue), strValTag)
         Else
-            strValue = modGlobals.cXML.EncloseString(CStr(mvarValue), strValTag)
+            ' Numbers are written as they are, the way the Extract* calls of CreateFromXML read them.
+            strValue = modXMLGlobal.cXML.Enclose(CStr(mvarValue), strValTag)
         End If
 
         Return strTemp & strValue

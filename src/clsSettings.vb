@@ -185,8 +185,9 @@ Public Class clsSettings
                 sGet = TimeSpan.Parse(ReadSettingClass(SettingTitle).Value)
             End If
         Catch ex As Exception
-            'We'll get errors if value doesn't exist in registry, that's OK
-            sGet = New TimeSpan(ReadSettingClass(SettingTitle).Value)
+            ' Not a TimeSpan text: a number is read as ticks, anything else gives the default.
+            Dim Ticks As Long
+            If Long.TryParse(ReadSettingClass(SettingTitle).Value, Ticks) Then sGet = New TimeSpan(Ticks)
         End Try
     End Function
 
@@ -436,7 +437,7 @@ Public Class clsSettings
 
     Public Sub DeleteSettingByName(ByVal SettingName As String)
         If isSettingPresent(SettingName) Then
-            slSettings.Remove(SettingName)
+            slSettings.Remove(SettingName.Replace(",", ""))
         End If
     End Sub
 
@@ -528,6 +529,8 @@ Public Class clsSettings
                     If slSettings.Contains(SetName & "_" & Idx) Then
                         vaTemp = sGet(SetName & "_" & Idx, "")
                         sSet(SetName & "_" & (Idx - 1), vaTemp)
+                    Else
+                        DeleteSettingByName(SetName & "_" & (Idx - 1))
                     End If
                 Next Idx
                 'Now delete the last item from the Set
@@ -597,7 +600,8 @@ Public Class clsSettings
         Dim sName As String
         Dim colSets As New clsCollection(Of clsSetting)
 
-        For idx = 1 To SetCount(SetName)
+        ' The same range SetCount scans, so entries after a gap are kept.
+        For idx = 1 To LastIndexInSet(SetName) + 10
             sName = SetName & "_" & idx
             If isSettingPresent(sName) Then colSets.Add(slSettings(sName))
         Next
@@ -620,7 +624,7 @@ Public Class clsSettings
         Dim mySetting As clsSetting
         'Returns the value of a setting, by title
         Try
-            mySetting = slSettings(SettingTitle)
+            mySetting = slSettings(SettingTitle.Replace(",", ""))
             ReadSettingClass = mySetting
         Catch ex As Exception
             'We'll get errors if value doesn't exist in registry, that's OK
@@ -727,8 +731,13 @@ Public Class clsSettings
     End Sub
 
     Private Sub IniWatch_FileChanged(sender As Object, e As FileSystemEventArgs) Handles IniWatch.FileChanged
-        'We could add detection if we were not the person saving it - here
         cLog.Add("Ini file " & e.Name & " was changed")
+        ' A change that this store did not write is read back in.
+        Try
+            If mvarIniWriteTime <> cFile.FileModifiedDate(e.FullPath) Then LoadSettingsAsIni(mvarCurrentSettingsFile, True)
+        Catch ex As Exception
+            cLog.AddAction(ex, Reflection.MethodBase.GetCurrentMethod)
+        End Try
     End Sub
 
     Private Sub IniWatch_FileCreated(sender As Object, e As FileSystemEventArgs) Handles IniWatch.FileCreated

@@ -13,7 +13,7 @@ Public Class clsSettings
     Private mvarCurrentSettingsFile As String = ""
     Private cText As New clsText
 
-    Private cFile As New LibLorbeto.SJFile.clsFile
+    Private cFile As New LibLorbeto.clsFile
 
 #Region " Settings read / write & get / assign "
 
@@ -453,7 +453,7 @@ Public Class clsSettings
 
     Public Sub DeleteSettingByName(SettingName As String)
         If isSettingPresent(SettingName) Then
-            slSettings.Remove(SettingName)
+            slSettings.Remove(SettingName.Replace(",", ""))
         End If
 
     End Sub
@@ -538,6 +538,8 @@ Public Class clsSettings
                     If slSettings.Contains(SetName & "_" & iCounter) Then
                         vaRead = sGet(SetName & "_" & iCounter, "")
                         sSet(SetName & "_" & iCounter - 1, vaRead)
+                    Else
+                        DeleteSettingByName(SetName & "_" & iCounter - 1)
                     End If
                 Next iCounter
                 DeleteSettingByName(SetName & "_" & iLastIDX)
@@ -599,7 +601,8 @@ Public Class clsSettings
         Dim iSetCount, iCounter As Integer
         Dim SetItm As clsSetting
 
-        iSetCount = SetCount(SetName)
+        ' The same range SetCount scans, so items after a gap are kept.
+        iSetCount = LastIndexInSet(SetName) + 10
         ' Items are collected in index order, the set is deleted, and then they are added back.
         ' This numbers them from 1 with no gaps.
         For iCounter = 1 To iSetCount
@@ -616,7 +619,7 @@ Public Class clsSettings
         Try
             ' Gives Nothing for an unknown title. Callers then fail on .Value and fall back to
             ' their default.
-            Return CType(slSettings(SettingTitle), clsSetting)
+            Return CType(slSettings(SettingTitle.Replace(",", "")), clsSetting)
         Catch ex As Exception
             Return Nothing
         End Try
