@@ -9,14 +9,19 @@ Namespace LibLorbeto.GARVINIX
 Public Class clsDB(Of t As {New, clsBaseIface})
     Private mvarDBConnection As SQLiteAsyncConnection
     Private mvarDBFileName As String = ""
-    Private OpenFlags As SQLiteOpenFlags
+    Private OpenFlags As SQLiteOpenFlags = SQLiteOpenFlags.ReadWrite Or SQLiteOpenFlags.Create
+    ''' <summary>
+    ''' The record calls on the opened database; OpenDB hands them its connection.
+    ''' </summary>
+    Public ReadOnly Items As New DBItem(Of t)
     Public Async Function OpenDB(FileWithPath As String, WriteAheadLogging As Boolean) As Task 'must have path
         Try
             mvarDBFileName = FileWithPath
             mvarDBConnection = New SQLiteAsyncConnection(mvarDBFileName, OpenFlags, True)
             ' This creates the table only if it is missing and adds new columns to an existing
             ' one.
-            Await mvarDBConnection.CreateTableAsync(Of DBItem(Of t))()
+            Await mvarDBConnection.CreateTableAsync(Of t)()
+            Items.Init(mvarDBConnection)
             If WriteAheadLogging Then Await mvarDBConnection.EnableWriteAheadLoggingAsync()
         Catch ex As Exception
             ' The error is only logged, so the awaited task still completes normally when opening
