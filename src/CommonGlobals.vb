@@ -21,6 +21,11 @@ Public Module CommonGlobals
     Public Const TwoTabs As String = vbTab & vbTab
     Public Const ThreeTabs As String = vbTab & vbTab & vbTab
 
+    ''' <summary>
+    ''' The comparison the markup routines pass to String.IndexOf.
+    ''' </summary>
+    Public Const IgnoreCase As StringComparison = StringComparison.CurrentCultureIgnoreCase
+
 
 End Module
 End Namespace

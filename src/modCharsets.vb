@@ -91,16 +91,16 @@ Public Module modCharsets
         Select Case RTFCharSet
 
             ' RTF  .NET CodePage Identifer    Character Set Name
-            Case Is = 0 ' No idea, not recognised
-                MapCharSet = 0
-            Case Is = 1 ' No idea, not recognised
-                MapCharSet = 0
+            Case Is = 0 ' ANSI
+                MapCharSet = 1252
+            Case Is = 1 ' Default, taken as ANSI
+                MapCharSet = 1252
             Case Is = 2 ' Extended ASCII
                 MapCharSet = 1252
             Case Is = 3 ' Unknown
                 MapCharSet = 0
             Case Is = 77 ' Mac Roman
-                MapCharSet = 2
+                MapCharSet = 10000
             Case Is = 128 ' shift JIS
                 MapCharSet = 932
             Case Is = 129 ' Hangul

@@ -8,8 +8,8 @@ Imports LibLorbeto.Globals.modGlobals
 Namespace LibLorbeto
 ''' <summary>
 ''' Colour tables are handled as plain text. An entry is "\redR\greenG\blueB;", and a table is found
-''' only by the exact start "{\colortbl ;". Index 0 is the empty entry after that start, so the
-''' first real colour is index 1.
+''' by its start "{\colortbl". Index 0 is the empty entry after that start, so the first real colour
+''' is index 1.
 ''' </summary>
 Public Module modColourTable
     ''' <summary>
@@ -169,7 +169,8 @@ Public Module modColourTable
         ' The table ends at the first "}" after the start, since entries built here hold no
         ' braces. An empty result means there is no table, and AddToColourTableInRTF relies on
         ' that.
-        Return cXML.ExtractWithTags(RTF, "{\colortbl ;", "}")
+        ' Both "{\colortbl ;" and the word processors' "{\colortbl;" start a table.
+        Return cXML.ExtractWithTags(RTF, "{\colortbl", "}")
     End Function
     Private Function ExtractFontTable(ByVal RTF As String) As String
         ' A font table ends with ";}}": the last font entry closes, then the table closes.

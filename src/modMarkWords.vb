@@ -63,7 +63,8 @@ Public Module modMarkWords
                 Replace = Mark & sWord & ResetMark
 
                 ' Build the expression
-                RegEx = New Regex("(?-i)(\b)(" & Key & ")(\b)")
+                ' A word right after a backslash is a control word such as \par, not text.
+                RegEx = New Regex("(?-i)(?<!\\)(\b)(" & Key & ")(\b)")
 
                 ' Find all matches
                 RegMatches = RegEx.Matches(RTF)

@@ -230,9 +230,6 @@ Public Module modMarkupRoutines
             ' text is treated as a real tag from here on.
             Dim strDecoded As String = System.Web.HttpUtility.HtmlDecode(strBodyContent)
 
-            ' Convert known HTML4 tags to markup tags
-            strDecoded = ConvertKnownHTMLTagsToMarkup(strDecoded)
-
             Dim aryHTML() As String = Regex.Split(strDecoded, "(?=</p\s*>)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim tmpHTML As String
             Dim addMatch As Match
@@ -249,6 +246,8 @@ Public Module modMarkupRoutines
             Next
 
             strDecoded = String.Join(vbCrLf, aryHTML)
+            ' Convert known HTML4 tags to markup tags, after the split on </p> that they turn into line breaks
+            strDecoded = ConvertKnownHTMLTagsToMarkup(strDecoded)
             ' Replace <br/> with linefeeds
             strDecoded = Regex.Replace(strDecoded, "<br\s*/?>", vbCrLf, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 

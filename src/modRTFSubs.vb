@@ -81,7 +81,7 @@ Public Module modRTFSubs
             PlainTextToRTF = Compat.CompatStd.Replace(PlainTextToRTF, "}", "\}")
 
             ' Start RTF
-            PlainTextToRTF = "{\rtf1" & PlainTextToRTF
+            PlainTextToRTF = "{\rtf1 " & PlainTextToRTF
 
             ' Replace TAB with RTF
             PlainTextToRTF = Compat.CompatStd.Replace(PlainTextToRTF, Compat.modCompatGlobals.vbTab, "\tab ")
@@ -98,7 +98,7 @@ Public Module modRTFSubs
             PlainTextToRTF = PlainTextToRTF & "}"
 
             ' Text that was only a single line break gives "" instead of an empty paragraph.
-            If PlainTextToRTF = "{\rtf1\par }" Or PlainTextToRTF = "{\rtf1}" Then PlainTextToRTF = ""
+            If PlainTextToRTF = "{\rtf1 \par }" Or PlainTextToRTF = "{\rtf1 }" Then PlainTextToRTF = ""
         Catch ex As Exception
             Throw ex
         End Try

@@ -6,6 +6,8 @@ Public Module modGlobals
     Public cLog As New clsLog
     Public cFile As New clsFile
     Public cText As New clsText
+    Public cRTF As New clsRTF
+    Public cHTML As New clsHTML
     ''' <summary>
     ''' The "VB6" (ANSI, code page 1252) text encoding; the code-pages provider is registered first.
     ''' </summary>

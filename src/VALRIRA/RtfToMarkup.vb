@@ -390,6 +390,8 @@ Namespace LibLorbeto.VALRIRA
 
                 ' Copied field by field because _state is ReadOnly and shared. Formatting set
                 ' inside the group ends at its '}'.
+                ' The document's own '}' ends a last paragraph that has no \par, in its alignment.
+                If _stateStack.Count = 0 AndAlso _paragraphRuns.Count > 0 Then EndParagraph()
                 CopyState(previous)
                 _position += 1
             End Sub
@@ -658,7 +660,7 @@ Namespace LibLorbeto.VALRIRA
 
                 If bytes.Count > 0 Then
                     Dim text As String = GetEncoding(_codePage).GetString(bytes.ToArray())
-                    AppendText(text)
+                    If Not _skipDestination Then AppendText(text)
                 Else
                     ' No valid byte was found. The apostrophe is dropped, and the characters after
                     ' it are read as ordinary text.
@@ -670,6 +672,7 @@ Namespace LibLorbeto.VALRIRA
             ''' Falls back to 1252 when GetEncoding rejects the number with ArgumentException.
             ''' </summary>
             Private Function GetEncoding(codePage As Integer) As Encoding
+                Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
                 Try
                     Return Encoding.GetEncoding(codePage)
                 Catch ex As ArgumentException

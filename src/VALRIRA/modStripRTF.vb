@@ -84,9 +84,9 @@ Friend Module modStripRTF
             ' Set up your code pages and encodings here
 
             Try
-                ' On .NET Core-based runtimes this throws unless a code-pages encoding provider
-                ' has been registered; the error is logged and ISO left Nothing.
-                ISO = System.Text.Encoding.GetEncoding(1252)
+                ' Code page 1252, from the shared VB6TextEncoding that registers the code-pages
+                ' provider; an error is logged and ISO left Nothing.
+                ISO = VB6TextEncoding
             Catch ex As Exception
                 ISO = Nothing
                 cLog.AddAction(ex, Reflection.MethodBase.GetCurrentMethod)
@@ -455,7 +455,7 @@ Friend Module modStripRTF
                     ElseIf colSpecialChar.Contains(tagName) Then
 
                         ' Replace this tag with a unicode character
-                        sb.Append(colSpecialChar(tagName))
+                        sb.Append(colSpecialChar.ByKey(tagName))
 
                         ' Close any pending alignment at the end of a paragraph
                         If tagName = "par" Then ClosePendingAlignment(sb, CurrentAlignment)
@@ -476,8 +476,8 @@ Friend Module modStripRTF
                                 sb.Append(If(itlActive, "[i]", "[/i]"))
 
                             Case "ul"
-                                UlActive = True
-                                sb.Append("[u]")
+                                UlActive = (tagParam <> "0")
+                                sb.Append(If(UlActive, "[u]", "[/u]"))
 
                             Case "ulnone"
                                 UlActive = False
@@ -522,7 +522,8 @@ Friend Module modStripRTF
                                     ' and ExtractUnicode drops values above 255.
                                     ExtractUnicode(DoubleByteStack, CheckPage, lngValue, sb)
                                 Else
-                                    sb.Append(Char.ConvertFromUtf32(lngValue))
+                                    ' One UTF-16 unit; the two halves of a surrogate pair join in sb.
+                                    sb.Append(ChrW(lngValue))
                                 End If
 
                                 ' Skip the fallback characters that follow
