@@ -8,6 +8,8 @@ Public Module modGlobals
     Public cText As New clsText
     Public cRTF As New clsRTF
     Public cHTML As New clsHTML
+    Public cSettings As New clsSettings
+    Public cSpell As New ZalveRix.clsSpell
     ''' <summary>
     ''' The "VB6" (ANSI, code page 1252) text encoding; the code-pages provider is registered first.
     ''' </summary>

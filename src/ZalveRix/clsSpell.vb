@@ -146,9 +146,9 @@ Public Class clsSpell
     ''' </summary>
     Private strInvalid As String = modSpellConst.DefaultPunctuationChars & modSpellConst.ExtraPunctuationChars
     Public DictAvailable As Boolean
-    Private Const CustomDictFileOnly As String = "Custom.txt"
+    Private Const CustomDictFileOnly As String = "custom.txt"
     ''' <summary>
-    ''' Before InitDict or OverridePath, DictPath is empty and this is just "Custom.txt".
+    ''' Before InitDict or OverridePath, DictPath is empty and this is just "custom.txt".
     ''' </summary>
     Public Function CustomDictFile() As String
         Return System.IO.Path.Combine(DictPath, CustomDictFileOnly)
@@ -349,7 +349,7 @@ Public Class clsSpell
     Public Function DictKey(ByVal DictFileWithPath As String) As String
         'On setting suppress AGID directories, uses the NON unique dictionary filename to 
         'distinguish dictionary files in different folders.
-        Return cFile.FileWithoutExt(DictFileWithPath)
+        Return cFile.FileOnly(cFile.FileWithoutExt(DictFileWithPath))
     End Function
     ''' <summary>
     ''' The set is rebuilt from the defaults each call, so extras from an earlier call are dropped.
