@@ -165,7 +165,7 @@ Public Class clsReadDocX
                 End If
 
                 ' Any Underline element counts, whatever its underline style.
-                If Not prop2.Underline Is Nothing Then bUnderLine = True
+                If prop2.Underline IsNot Nothing AndAlso Not UnderlineValues.None.Equals(prop2.Underline.Val?.Value) Then bUnderLine = True
 
                 If prop2.Highlight IsNot Nothing Then
 

@@ -225,10 +225,11 @@ Public Class clsWriteDocX
 		Dim font As New RunFonts() With {.Ascii = FontName}
 		Dim italic As New Italic()
 		Dim fontSizeL As New FontSize() With {.Val = CStr(FontSize * 2)}
-		If BoldFace Then styleRunProperties.Append(bold)
+		' Schema order: fonts, bold, italic, then size.
 		styleRunProperties.Append(font)
-		styleRunProperties.Append(fontSizeL)
+		If BoldFace Then styleRunProperties.Append(bold)
 		If Italics Then styleRunProperties.Append(italic)
+		styleRunProperties.Append(fontSizeL)
 		style.Append(styleRunProperties)
 		styles.Append(style)
 	End Sub
@@ -270,7 +271,7 @@ Public Class clsWriteDocX
 				HC = HighlightColorValues.DarkCyan
 		End Select
 		H.Val = HC
-		R.AppendChild(Of RunProperties)(New RunProperties()).AppendChild(Of OpenXmlElement)(H.CloneNode(True))
+		R.RunProperties.Highlight = CType(H.CloneNode(True), Highlight)
 	End Sub
 	Private Sub HighlightOff(ByVal R As Run)
 	End Sub
@@ -283,28 +284,28 @@ Public Class clsWriteDocX
 	Private Sub StyleOff()
 	End Sub
 	Private Sub BoldOn(ByVal R As Run)
-		R.AppendChild(Of RunProperties)(New RunProperties()).Bold = CType(B_On.CloneNode(True), Bold)
+		R.RunProperties.Bold = CType(B_On.CloneNode(True), Bold)
 	End Sub
 	Private Sub BoldOff(ByVal R As Run)
-		R.AppendChild(Of RunProperties)(New RunProperties()).AppendChild(Of OpenXmlElement)(B_Off.CloneNode(True))
+		R.RunProperties.Bold = CType(B_Off.CloneNode(True), Bold)
 	End Sub
 	Private Sub UnderlineOn(ByVal R As Run)
-		R.AppendChild(Of RunProperties)(New RunProperties()).Underline = CType(U_On.CloneNode(True), Underline)
+		R.RunProperties.Underline = CType(U_On.CloneNode(True), Underline)
 	End Sub
 	Private Sub UnderlineOff(ByVal R As Run)
-		R.AppendChild(Of RunProperties)(New RunProperties()).AppendChild(Of OpenXmlElement)(U_Off.CloneNode(True))
+		R.RunProperties.Underline = CType(U_Off.CloneNode(True), Underline)
 	End Sub
 	Private Sub StrikeOn(ByVal R As Run)
-		R.AppendChild(Of RunProperties)(New RunProperties()).Strike = CType(S_On.CloneNode(True), Strike)
+		R.RunProperties.Strike = CType(S_On.CloneNode(True), Strike)
 	End Sub
 	Private Sub StrikeOff(ByVal R As Run)
-		R.AppendChild(Of RunProperties)(New RunProperties()).AppendChild(Of OpenXmlElement)(S_Off.CloneNode(True))
+		R.RunProperties.Strike = CType(S_Off.CloneNode(True), Strike)
 	End Sub
 	Private Sub ItalicsOn(ByVal R As Run)
-		R.AppendChild(Of RunProperties)(New RunProperties()).Italic = CType(I_On.CloneNode(True), Italic)
+		R.RunProperties.Italic = CType(I_On.CloneNode(True), Italic)
 	End Sub
 	Private Sub ItalicsOff(ByVal R As Run)
-		R.AppendChild(Of RunProperties)(New RunProperties()).AppendChild(Of OpenXmlElement)(I_Off.CloneNode(True))
+		R.RunProperties.Italic = CType(I_Off.CloneNode(True), Italic)
 	End Sub
 	Private Sub AddText(ByVal DocR As Run, ByVal strText As String)
 		' Preserve keeps leading and trailing spaces, such as the space in "Plain text ", which
@@ -328,13 +329,13 @@ Public Class clsWriteDocX
 		DocB.Append(P)
 	End Sub
 	Private Sub AlignCenter(ByVal P As Paragraph)
-		P.AppendChild(Of ParagraphProperties)(New ParagraphProperties()).Justification = New Justification() With {.Val = JustificationValues.Center}
+		P.ParagraphProperties.Justification = New Justification() With {.Val = JustificationValues.Center}
 	End Sub
 	Private Sub AlignLeft(ByVal P As Paragraph)
-		P.AppendChild(Of ParagraphProperties)(New ParagraphProperties()).Justification = New Justification() With {.Val = JustificationValues.Left}
+		P.ParagraphProperties.Justification = New Justification() With {.Val = JustificationValues.Left}
 	End Sub
 	Private Sub AlignRight(ByVal P As Paragraph)
-		P.AppendChild(Of ParagraphProperties)(New ParagraphProperties()).Justification = New Justification() With {.Val = JustificationValues.Right}
+		P.ParagraphProperties.Justification = New Justification() With {.Val = JustificationValues.Right}
 	End Sub
 	Private Sub TestExp(ByVal strDocxFilename As String)
 		Dim DocB As Body = Nothing

@@ -202,13 +202,13 @@ Public Class clsCreateEpub
             Dim coverformat As String = ""
             ' Whatever the source name, the cover is stored as cover.jpg, cover.jpeg or cover.png,
             ' and the manifest and cover page use that same name.
-            If cFile.ExtOnly(CoverFile) = "jpg" Then
+            If cFile.ExtOnly(CoverFile).ToLower = "jpg" Then
                 coverfilename = "cover.jpg"
                 coverformat = "jpeg"
-            ElseIf cFile.ExtOnly(CoverFile) = "jpeg" Then
+            ElseIf cFile.ExtOnly(CoverFile).ToLower = "jpeg" Then
                 coverfilename = "cover.jpeg"
                 coverformat = "jpeg"
-            ElseIf cFile.ExtOnly(CoverFile) = "png" Then
+            ElseIf cFile.ExtOnly(CoverFile).ToLower = "png" Then
                 coverfilename = "cover.png"
                 coverformat = "png"
             Else
@@ -263,7 +263,7 @@ Public Class clsCreateEpub
                 imageline = imageline.Replace("@format@", coverformat)
                 opf_manifest_images.AppendLine(imageline)
                 For Each imageFilepath As String In colImagelist
-                    Dim justFilename As String = IO.Path.GetFileName(imageFilepath.Replace("/", "\"))
+                    Dim justFilename As String = IO.Path.GetFileName(imageFilepath.Replace("\", "/"))
                     imageline = My.Resources.epub_image_line
                     imageline = imageline.Replace("@picname@", "id" & cFile.FileWithoutExt(justFilename))
                     imageline = imageline.Replace("@picfile@", justFilename)
@@ -289,14 +289,14 @@ Public Class clsCreateEpub
 
                     ' Correct the path for images in p.Content
                     For Each imageFilepath As String In colImagelist
-                        Dim justFilename As String = IO.Path.GetFileName(imageFilepath.Replace("/", "\")) ' Change to windows paths in case so that justFilename gets everything right
+                        Dim justFilename As String = IO.Path.GetFileName(imageFilepath.Replace("\", "/")) ' Forward slashes are separators everywhere, so justFilename gets everything right
                         If imageFilepath.Length <> justFilename.Length Then
                             Dim imgSrcPattern As String = "(<img\b[^>]*?\bsrc\s*=\s*[""'])([^""']+)([""'])"
                             Dim imgSrcRegex As New Regex(imgSrcPattern, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
                             ' Later passes leave already bare srcs as they are, so running once
                             ' per listed image gives the same result as running once.
                             p.Content = imgSrcRegex.Replace(p.Content, Function(M As Match)
-                                                                           Dim s As String = IO.Path.GetFileName(M.Groups(2).Value.Replace("/", "\"))
+                                                                           Dim s As String = IO.Path.GetFileName(M.Groups(2).Value.Replace("\", "/"))
                                                                            If colImagelist.ContainsKey(s) Then
                                                                                Return M.Groups(1).Value & s & M.Groups(3).Value
                                                                            Else
@@ -368,15 +368,15 @@ Public Class clsCreateEpub
 
                 ' Write out the images
                 For Each imageFilepath As String In colImagelist
-                    ' Relative image paths are resolved against SourceFolder. The entry name is
-                    ' URL-encoded, so "my pic.png" is stored as "my+pic.png".
-                    imageFilepath = imageFilepath.Replace("/", "\")
+                    ' Relative image paths are resolved against SourceFolder. The entry has the
+                    ' plain name that the manifest and the chapters' img src use.
+                    imageFilepath = imageFilepath.Replace("\", "/")
                     If Not (IO.Path.IsPathRooted(imageFilepath)) Then
                         imageFilepath = IO.Path.Combine(SourceFolder, imageFilepath)
                     End If
                     Dim justFilename As String = IO.Path.GetFileName(imageFilepath)
                     ' A missing or unreadable image stops the whole build.
-                    If Not (AddFileToZip(ziploader, "OEBPS/" & HttpUtility.UrlEncode(justFilename), imageFilepath)) Then
+                    If Not (AddFileToZip(ziploader, "OEBPS/" & justFilename, imageFilepath)) Then
                         Throw New Exception("File not found when creating epub: " & imageFilepath)
                     End If
                 Next

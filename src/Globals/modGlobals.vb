@@ -10,6 +10,7 @@ Public Module modGlobals
     Public cHTML As New clsHTML
     Public cSettings As New clsSettings
     Public cSpell As New ZalveRix.clsSpell
+    Public cWWW As New clsWWW
     ''' <summary>
     ''' The "VB6" (ANSI, code page 1252) text encoding; the code-pages provider is registered first.
     ''' </summary>
