@@ -192,10 +192,10 @@ Namespace LibLorbeto
                 RemotePath = cFile.AddForwardSlashIfMissing(RemotePath)
                 ' The False argument leaves createRemoteDir off, so the remote folder must already
                 ' exist. The remote name is RemotePath plus cFile.FileOnly of the local name. An
-                ' existing remote file is overwritten and checked by checksum.
-                If FTP.UploadFile(sFileName, RemotePath & cFile.FileOnly(sFileName), FtpRemoteExists.Overwrite, False, FtpVerify.OnlyChecksum, AddressOf Progress) = FtpStatus.Success Then
+                ' existing remote file is overwritten and verified.
+                If FTP.UploadFile(sFileName, RemotePath & cFile.FileOnly(sFileName), FtpRemoteExists.Overwrite, False, FtpVerify.OnlyVerify, AddressOf Progress) = FtpStatus.Success Then
                     Return True
-                Else : MessageString = "Not connected"
+                Else : MessageString = "Failed to upload " & sFileName
                     Return False
                 End If
             Else : MessageString = "Not connected"
@@ -214,7 +214,7 @@ Namespace LibLorbeto
                         If R.IsFailed Then Return False
                     Next
                     Return True
-                Else : MessageString = "Not connected"
+                Else : MessageString = "Failed to upload files to " & RemotePath
                     Return False
                 End If
             Else : MessageString = "Not connected"

@@ -11,6 +11,8 @@ Public Module modGlobals
     Public cSettings As New clsSettings
     Public cSpell As New ZalveRix.clsSpell
     Public cWWW As New clsWWW
+    Public cEncrypt As New clsEncrypt
+    Public cDecrypt As New clsDecrypt
     ''' <summary>
     ''' The "VB6" (ANSI, code page 1252) text encoding; the code-pages provider is registered first.
     ''' </summary>

@@ -64,6 +64,7 @@ Namespace LibLorbeto.TaldeFen
             DisplayName = cXML.ExtractString(XMLData, "<DisplayName>", "</DisplayName>")
             CheckAcc = cXML.ExtractBool(XMLData, "<CheckAcc>", "</CheckAcc>")
             StopAtLast = cXML.ExtractBool(XMLData, "<StopAtLast>", "</StopAtLast>")
+            bResult = True
 
             Return bResult
 

@@ -151,6 +151,7 @@ Namespace LibLorbeto.TaldeFen
                         End If
                     End If
                 Next i
+                bResult = True
                 strArray = Nothing
 
             Catch ex As Exception

@@ -72,6 +72,7 @@ Namespace LibLorbeto.TaldeFen
                         End If
                     End If
                 Next i
+                bResult = True
                 strArray = Nothing
             Catch ex As Exception
                 cLog.AddAction(ex, System.Reflection.MethodInfo.GetCurrentMethod())
