@@ -6,12 +6,7 @@ Imports LibLorbeto.DocX
 Imports LibLorbeto.Epub
 
 Public Class BooksTests
-    Implements IDisposable
-    Private ReadOnly Dir As String = Directory.CreateTempSubdirectory("liblorbeto").FullName
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Dir, True)
-    End Sub
+    Inherits TempFolderTest
 
     Private Function MakeBook() As clsCreateEpub
         Directory.CreateDirectory(Path.Combine(Dir, "src", "img"))

@@ -1,13 +1,8 @@
 Imports System.IO.Compression
 
 Public Class FilesZipTests
-    Implements IDisposable
-    Private ReadOnly Dir As String = Directory.CreateTempSubdirectory("liblorbeto").FullName
+    Inherits TempFolderTest
     Private ReadOnly F As New clsFile
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Dir, True)
-    End Sub
 
     Private Function MakeFile(Name As String, Optional Content As String = "x") As String
         Dim p = Path.Combine(Dir, Name)

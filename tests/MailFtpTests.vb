@@ -4,12 +4,7 @@ Imports LibLorbeto.TaldeFen
 ' The SMTP and FTP servers run on 127.0.0.1, started by .ci/run (see the README), which passes their
 ' ports and folders in LIBLORBETO_* variables.
 Public Class MailFtpTests
-    Implements IDisposable
-    Private ReadOnly Dir As String = Directory.CreateTempSubdirectory("liblorbeto").FullName
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Dir, True)
-    End Sub
+    Inherits TempFolderTest
 
     Private Shared Function Setting(Name As String) As String
         Dim value = Environment.GetEnvironmentVariable("LIBLORBETO_" & Name)

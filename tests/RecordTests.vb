@@ -24,12 +24,7 @@ Public Class Person
 End Class
 
 Public Class RecordTests
-    Implements IDisposable
-    Private ReadOnly Dir As String = Directory.CreateTempSubdirectory("liblorbeto").FullName
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Dir, True)
-    End Sub
+    Inherits TempFolderTest
 
     <Fact>
     Public Sub RecordToXMLAndBack()

@@ -2,12 +2,7 @@ Imports System.Drawing
 Imports LibLorbeto.SJFileWatcher
 
 Public Class SettingsTests
-    Implements IDisposable
-    Private ReadOnly Dir As String = Directory.CreateTempSubdirectory("liblorbeto").FullName
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Dir, True)
-    End Sub
+    Inherits TempFolderTest
 
     Private Shared Function WaitFor(Condition As Func(Of Boolean)) As Boolean
         For i = 1 To 100

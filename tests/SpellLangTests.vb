@@ -1,12 +1,7 @@
 Imports LibLorbeto.ZalveRix
 
 Public Class SpellLangTests
-    Implements IDisposable
-    Private ReadOnly Dir As String = Directory.CreateTempSubdirectory("liblorbeto").FullName
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(Dir, True)
-    End Sub
+    Inherits TempFolderTest
 
     Private Sub Write(Name As String, ParamArray Lines() As String)
         Dim p = Path.Combine(Dir, Name)
