@@ -4,6 +4,10 @@ Namespace LibLorbeto.Globals
 ''' </summary>
 Public Module modGlobals
     Public cLog As New clsLog
+    ''' <summary>
+    ''' The "VB6" (ANSI, code page 1252) text encoding; the code-pages provider is registered first.
+    ''' </summary>
+    Public VB6TextEncoding As Text.Encoding = CodePage1252()
     Public cFile As New clsFile
     Public cText As New clsText
     Public cRTF As New clsRTF
@@ -13,10 +17,6 @@ Public Module modGlobals
     Public cWWW As New clsWWW
     Public cEncrypt As New clsEncrypt
     Public cDecrypt As New clsDecrypt
-    ''' <summary>
-    ''' The "VB6" (ANSI, code page 1252) text encoding; the code-pages provider is registered first.
-    ''' </summary>
-    Public VB6TextEncoding As Text.Encoding = CodePage1252()
 
     Private Function CodePage1252() As Text.Encoding
         Text.Encoding.RegisterProvider(Text.CodePagesEncodingProvider.Instance)
