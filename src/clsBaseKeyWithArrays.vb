@@ -2,8 +2,6 @@ Namespace LibLorbeto
 Public Class clsBaseKeyWithArrays
     Inherits XMLKey.clsBaseKey
 
-    Friend mvarAKAArray() As String
-
     Private Property mvarAKA As String
         Get
             Return cFields.Str("AKA", "")
@@ -36,10 +34,9 @@ Public Class clsBaseKeyWithArrays
             Return mvarAKA
         End Get
         Set(value As String)
+            ' AKA is stored as one semicolon-separated field; AKAArray splits it, dropping empty
+            ' entries, e.g. "a;;b" gives {"a","b"}.
             mvarAKA = value
-            ' AKA is stored as one semicolon-separated field. Empty entries are dropped, e.g.
-            ' "a;;b" gives {"a","b"}.
-            mvarAKAArray = mvarAKA.Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
         End Set
     End Property
 End Class

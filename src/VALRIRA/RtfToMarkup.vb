@@ -14,6 +14,8 @@ Namespace LibLorbeto.VALRIRA
                 Return String.Empty
             End If
 
+            ' The \ansicpg and \fcharset code pages come from the code-pages provider.
+            Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
             Dim parser As New RtfParser(rtf)
             Return parser.Parse()
         End Function
@@ -672,7 +674,6 @@ Namespace LibLorbeto.VALRIRA
             ''' Falls back to 1252 when GetEncoding rejects the number with ArgumentException.
             ''' </summary>
             Private Function GetEncoding(codePage As Integer) As Encoding
-                Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
                 Try
                     Return Encoding.GetEncoding(codePage)
                 Catch ex As ArgumentException
