@@ -67,6 +67,7 @@ Public Class RecordTests
         Assert.Equal({"Cherry", "Date", "Banana", "Apple"}, Enumerable.Range(1, 4).Select(Function(i) db.ByIndex(i).Title).ToArray)
         Assert.True(db.AlphaSort())
         Assert.Equal({"Apple", "Banana", "Cherry", "Date"}, Enumerable.Range(1, 4).Select(Function(i) db(i).Title).ToArray)
+        Assert.Equal({"Cherry", "Apple"}, {db.ByID(1).Title, db.ByID("2").Title})
         Assert.Equal(4, db.IDByTitle("date", False))
         Dim file = Path.Combine(Dir, "book.xml")
         Assert.True(db.Save(file))
@@ -77,6 +78,7 @@ Public Class RecordTests
         loaded.ByIndex(1).MarkForDelete = True
         loaded.RemoveFlagged()
         Assert.Equal({"Cherry", "Date"}, Enumerable.Range(1, 2).Select(Function(i) loaded(i).Title).ToArray)
+        Assert.Equal("Date", loaded.ByID(4).Title)
 
         Dim rootDb As New LibLorbeto.clsBaseDB(Of Scene)("Scenes")
         rootDb.Add(New Scene With {.Title = "S1", .SortOrder = 2})
@@ -85,8 +87,9 @@ Public Class RecordTests
         Dim rootLoaded As New LibLorbeto.clsBaseDB(Of Scene)("Scenes")
         Assert.True(rootLoaded.Load(file))
         Assert.Equal(2, rootLoaded.ByID(1).SortOrder)
-        rootLoaded.RemoveByName("S2")
+        rootLoaded.RemoveByName("S1")
         Assert.Equal(1, rootLoaded.Count)
+        Assert.Equal("S2", rootLoaded.ByID(2).Title)
     End Sub
 
     <Fact>

@@ -42,6 +42,7 @@ Public MustInherit Class clsBase
     End Sub
 
 
+    <SQLite.PrimaryKey, SQLite.AutoIncrement>
     Public Property ID() As Integer Implements clsBaseIface.ID
         Get
             Return mvarID
@@ -234,6 +235,7 @@ Public MustInherit Class clsBase
     ''' This is the default member: record("x") reads the Boolean field "x", and False is the
     ''' fallback.
     ''' </summary>
+    <SQLite.Ignore>
     Default Public Property Bools(Name As String) As Boolean
         Get
             Return cFields(Name, False)
@@ -242,6 +244,7 @@ Public MustInherit Class clsBase
             cFields(Name, False) = value
         End Set
     End Property
+    <SQLite.Ignore>
     Public Property Ints(Name As String) As Integer
         Get
             Return cFields.Int(Name, 0)
@@ -251,6 +254,7 @@ Public MustInherit Class clsBase
         End Set
     End Property
 
+    <SQLite.Ignore>
     Public Property Strs(Name As String) As String
         Get
             Return cFields.Str(Name, "")
@@ -259,6 +263,7 @@ Public MustInherit Class clsBase
             cFields.Str(Name, "") = value
         End Set
     End Property
+    <SQLite.Ignore>
     Public Property Fields(Name As String) As String
         Get
             Return cFields.Field(Name, "")

@@ -74,10 +74,10 @@ Public Class clsGenericBase(Of t As {clsBaseIface, New})
     ''' <remarks></remarks>
     Public ReadOnly Property ByID(ID As Integer) As t
         Get
-            ' Items are keyed by the text form of their ID, so the integer lookup converts before
-            ' checking.
+            ' Items are keyed by the text form of their ID, so the integer lookup converts it and
+            ' looks up by key.
             If Contains(ID.ToString()) Then
-                Return colData(ID.ToString())
+                Return colData.Item(ID.ToString())
             Else
                 Return cBlank
             End If
@@ -92,7 +92,7 @@ Public Class clsGenericBase(Of t As {clsBaseIface, New})
     Public ReadOnly Property ByID(ID As String) As t
         Get
             If Contains(ID) Then
-                Return colData(ID)
+                Return colData.Item(ID)
             Else
                 Return cBlank
             End If
