@@ -34,7 +34,7 @@ Public Class clsText
             Dim word As String = System.Text.RegularExpressions.Regex.Escape(colWords.Item(intIndex))
             ' The match may run on by an optional apostrophe and one letter or digit, so "cat"
             ' also matches "cat's" and "cats", and Len then covers that suffix.
-            Dim RegX As New System.Text.RegularExpressions.Regex("(?-i)(\b)" & word & "('?[A-Za-z0-9]?)(\b)", opt)
+            Dim RegX As New System.Text.RegularExpressions.Regex("(\b)" & word & "('?[A-Za-z0-9]?)(\b)", opt)
             Dim matches As System.Text.RegularExpressions.MatchCollection = RegX.Matches(strText)
             ' Iterate through each match found
             For Each m As System.Text.RegularExpressions.Match In matches
@@ -315,7 +315,7 @@ Public Class clsText
         If String.IsNullOrEmpty(Chars) Then Return Content
 
         ' Escape regex-special characters within `Chars`
-        Dim EscapedChars = RegularExpressions.Regex.Escape(Chars)
+        Dim EscapedChars = RegularExpressions.Regex.Escape(Chars).Replace("-", "\-")
 
         ' Match any characters from the set `Chars` 1+ times at the end of the string
         Dim Pattern = "[" & EscapedChars & "]+$"
@@ -373,9 +373,9 @@ Public Class clsText
         If IsNullOrWhiteSpace(str) Then Return ""
         Try
             If str.Contains(vbNullChar) Then
-                If str.IndexOf(vbNullChar) = 0 Then Return ""
+                If str.IndexOf(vbNullChar, StringComparison.Ordinal) = 0 Then Return ""
                 ' Text is cut at the first null character, and one at the very start gives "".
-                Return str.Substring(0, str.IndexOf(vbNullChar))
+                Return str.Substring(0, str.IndexOf(vbNullChar, StringComparison.Ordinal))
             Else
                 Return str
             End If
@@ -459,7 +459,7 @@ Public Class clsText
             If BodyText.EndsWith(StringToFind, comp) Then Return ""
             ' The text after the last occurrence is kept: "a/b/c" with "/" gives "c". A start of
             ' -1 searches from the end, and text without the marker is returned unchanged.
-            Dim lngpos As Integer = InStrRev(BodyText, StringToFind, -1, CompareMethod.Binary)
+            Dim lngpos As Integer = InStrRev(BodyText, StringToFind, -1, If(MatchCase, CompareMethod.Binary, CompareMethod.Text))
             If lngpos > 0 Then
                 BodyText = BodyText.Substring(lngpos + StringToFind.Length - 1)
             End If
@@ -549,7 +549,7 @@ Public Class clsText
             If String.IsNullOrEmpty(StringToClean) Then Return ""
             Dim patt As String = If(RetainUnicode, "\p{L}\p{N} ", "A-Za-z0-9 ")
             If Not String.IsNullOrEmpty(AlsoRetain) Then
-                patt = patt & RegularExpressions.Regex.Escape(AlsoRetain)
+                patt = patt & RegularExpressions.Regex.Escape(AlsoRetain).Replace("-", "\-")
             End If
             ' The characters go into a negated class, so everything outside letters, digits, space
             ' and AlsoRetain is removed, and the result is then trimmed. "Hi, there_1!" with "_"
@@ -1175,7 +1175,7 @@ Public Class clsText
             Try
                 Do
                     LastLoc = Loc
-                    Loc = Instr(Loc + 1, txtString, Marker, CompareMethod.Text)
+                    Loc = Instr(LastTag + 1, txtString, Marker, CompareMethod.Text)
                     If LastLoc = 0 Then
                         LastLoc = Loc
                     End If
@@ -1185,7 +1185,7 @@ Public Class clsText
                         ' previous marker. With marker "*" and "a*b*c", the passes copy "a" and
                         ' then "b", and the tail "c" is added after the loop, giving "aXbYc".
                         sb.Append(txtString.Substring(LastTag, Loc - LastTag - 1))
-                        LastTag = Loc
+                        LastTag = Loc + Marker.Length - 1
                         ' Markers alternate strictly by count, so an odd number leaves the last
                         ' OpenReplace without a CloseReplace.
                         If IsOpen Then
@@ -1200,8 +1200,8 @@ Public Class clsText
                 ' there are no more matches, so save the rest of the string
                 If LastLoc > 0 Then
                     ' LastLoc holds the last marker found, because Loc is already 0 when the loop
-                    ' ends.
-                    sb.Append(txtString.Substring(LastLoc))
+                    ' ends; the rest starts after the whole marker.
+                    sb.Append(txtString.Substring(LastLoc + Marker.Length - 1))
                 End If
             Catch ex As Exception
                 ' An error here is logged, and the partly built text is returned instead of being
@@ -1317,7 +1317,7 @@ Public Class clsText
         Do Until intPos <= 0
             intFound(intIndex) = intPos
             intIndex = intIndex + 1
-            intPos = Instr(intPos + 1, strToSearch, strToFind, CompareMethod.Text)
+            intPos = Instr(intPos + strToFind.Length, strToSearch, strToFind, CompareMethod.Text)
         Loop
 
         Return intFound

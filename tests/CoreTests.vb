@@ -27,6 +27,14 @@ Public Class CoreTests
         Assert.Equal("cat's", found(1).strMatch)
         ' The array is sized from the same case-insensitive count it is filled with.
         Assert.Equal({3, 6, 0}, Text.FindEvery("This is me", "IS"))
+        Assert.Equal({1, 3, 0}, Text.FindEvery("aaaaa", "aa"))
+        ' A "-" among the kept or eaten characters is one character, not a range.
+        Assert.Equal("abc-d_e", Text.RemoveNonAlphaNumericF("a!b#c-d_e", "-_"))
+        Assert.Equal("Hello!", Text.EatFromEnd("Hello!", " -*"))
+        Assert.Equal("ab", Text.TrimNullAndAfter("ab" & vbNullChar & "junk"))
+        Assert.Equal({5, 17}, Text.GetWordLocations("The cat saw the Cat", Words("cat"), False).Select(Function(m) m.Loc).ToArray)
+        Assert.Equal("b", Text.KeepStringAfter("aXb", "x", False))
+        Assert.Equal("a<b>b</b>c", Text.ReplaceAlternatingMarkers("a**b**c", "**", "<b>", "</b>"))
     End Sub
 
     <Fact>
@@ -112,5 +120,11 @@ Public Class CoreTests
         Assert.Equal(2, CompatStd.Instr("aBc", "b"))
         Assert.Equal("aXc", CompatStd.Replace("abc", "B", "X"))
         Assert.Equal(-12.0, CompatStd.Val("-12abc"))
+        Assert.Equal({0.0, 0.0, 0.0}, {CompatStd.Val("abc"), CompatStd.Val(""), CompatStd.Val("x41")})
+        Dim nulText = "abc" & vbNullChar & "junk"
+        Assert.Equal({4, 4}, {CompatStd.Instr(nulText, vbNullChar, CompareMethod.Binary), CompatStd.InstrRev(nulText, vbNullChar)})
+        Assert.Equal("lo", CompatStd.Mid("hello", 4, 10))
+        Assert.Equal({"a", "b"}, CompatStd.Split("a,,b,", ",", True, RemoveBlankEntries:=True))
+        Assert.Equal({"a", "b"}, CompatStd.Split("aXbx", "x", False, True))
     End Sub
 End Class

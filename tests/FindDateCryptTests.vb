@@ -16,6 +16,7 @@ Public Class FindDateCryptTests
         Assert.Equal(-1, f.Find(False))
         Assert.Equal({0, 8}, f.FindAll().Select(Function(m) m.Loc).ToArray)
         Assert.Equal(8, Finder("cat sat CAT", "cat", SearchDirection.Backwards).Find(True))
+        Assert.Equal({12, 8, 4, 0}, Finder("cat cat cat cat", "cat", SearchDirection.Backwards).FindAll().Select(Function(m) m.Loc).ToArray)
         f = Finder("a cat, category", "@Regex c\w+")
         Assert.Equal({"cat", "category"}, f.FindAll().Select(Function(m) m.strMatch).ToArray)
         Dim whole As New clsFind

@@ -47,7 +47,7 @@ Namespace LibLorbeto.Compat
 
             myCompareMethod = CompareMethod.Text
             If CaseSensitive Then myCompareMethod = CompareMethod.Binary
-            If Sep.Length = 1 Then
+            If Sep.Length = 1 AndAlso Not RemoveBlankEntries AndAlso (CaseSensitive OrElse Sep.ToUpper = Sep.ToLower) Then
                 Return strData.Split(CType(Sep, Char))
             End If
             If Instr(strData, Sep, myCompareMethod) = 0 Then
@@ -144,7 +144,7 @@ Namespace LibLorbeto.Compat
                 If Length < 0 Then
                     Return String1.Substring(Index - 1)
                 Else
-                    Return String1.Substring(Index - 1, Length)
+                    Return String1.Substring(Index - 1, Math.Min(Length, String1.Length - Index + 1))
                 End If
             End If
             Return ""
@@ -163,7 +163,7 @@ Namespace LibLorbeto.Compat
                 If Start <= 0 Then Start = 1
                 Dim stringComparison As StringComparison
                 If CompareMethod = CompareMethod.Binary Then
-                    stringComparison = StringComparison.CurrentCulture
+                    stringComparison = StringComparison.Ordinal
                 Else
                     stringComparison = StringComparison.CurrentCultureIgnoreCase
                 End If
@@ -191,7 +191,7 @@ Namespace LibLorbeto.Compat
                     If String1.StartsWith("-") Then myTmp = "-" & myTmp
                     Return Convert.ToDouble(myTmp)
                 Catch exx As Exception
-                    Throw
+                    Return 0
                 End Try
             End Try
         End Function
@@ -214,7 +214,7 @@ Namespace LibLorbeto.Compat
             If String1 Is Nothing Then Return 0
             Dim StrComp As StringComparison
             If CompareMethod = CompareMethod.Binary Then
-                StrComp = StringComparison.CurrentCulture
+                StrComp = StringComparison.Ordinal
             Else
                 StrComp = StringComparison.CurrentCultureIgnoreCase
             End If

@@ -56,7 +56,7 @@ Public Class clsFind
 	End Function
 
 	Public Function FindAll() As clsCollection(Of clsMatch)
-		StartFrom = 0
+		StartFrom = If(CurrentFind.Direction = SearchDirection.Backwards, Content.Length, 0)
 		Loc = -1
 		Len = 0
 		Dim colFound As New clsCollection(Of clsMatch)
