@@ -54,7 +54,7 @@ Public Class clsHTML
             Exit Function
         End If
         StringToStrip = Replace(StringToStrip, "&hellip;", "...", 1, -1, CompareMethod.Text)
-        StringToStrip = Replace(StringToStrip, "&bull;", Chr(149), 1, -1, CompareMethod.Text)
+        StringToStrip = Replace(StringToStrip, "&bull;", ChrW(&H2022), 1, -1, CompareMethod.Text)
         StringToStrip = Replace(StringToStrip, "&prime;", "'", 1, -1, CompareMethod.Text)
         StringToStrip = Replace(StringToStrip, "&Prime;", ascii_DblQuote, 1, -1, CompareMethod.Text)
         ' With no numeric entity left, the numeric pass below is skipped.
@@ -62,7 +62,7 @@ Public Class clsHTML
             HTMLConstToCharF = StringToStrip
             Exit Function
         End If
-        StringToStrip = Replace(StringToStrip, "&#8211;", "...", 1, -1, CompareMethod.Text)
+        StringToStrip = Replace(StringToStrip, "&#8211;", "-", 1, -1, CompareMethod.Text)
         StringToStrip = Replace(StringToStrip, "&#8212;", "-", 1, -1, CompareMethod.Text)
         StringToStrip = Replace(StringToStrip, "&#8216;", "'", 1, -1, CompareMethod.Text)
         StringToStrip = Replace(StringToStrip, "&#8217;", "'", 1, -1, CompareMethod.Text)
@@ -71,8 +71,8 @@ Public Class clsHTML
         StringToStrip = Replace(StringToStrip, "&#8230;", "...", 1, -1, CompareMethod.Text)
         StringToStrip = Replace(StringToStrip, "&#8242;", "'", 1, -1, CompareMethod.Text)
         StringToStrip = Replace(StringToStrip, "&#8243;", ascii_DblQuote, 1, -1, CompareMethod.Text)
-        StringToStrip = Replace(StringToStrip, "&#8364;", Chr(128), 1, -1, CompareMethod.Text)
-        StringToStrip = Replace(StringToStrip, "&#8226;", Chr(149), 1, -1, CompareMethod.Text)
+        StringToStrip = Replace(StringToStrip, "&#8364;", ChrW(&H20AC), 1, -1, CompareMethod.Text)
+        StringToStrip = Replace(StringToStrip, "&#8226;", ChrW(&H2022), 1, -1, CompareMethod.Text)
         ' Text from "&#" to the next ";" is treated as one entity. Values 1 to 254 become that
         ' character, and anything else is deleted, including non-numeric text, for which Val gives
         ' 0. Each pass removes the exact text it found, so the loop always moves on. It stops at
@@ -218,7 +218,7 @@ Public Class clsHTML
     End Function
     Public Function ByteArrayToStringNew(ByVal ByteArray() As Byte) As String
         Dim t As String
-        t = System.Convert.ToString(ByteArray)
+        t = System.Text.Encoding.Latin1.GetString(ByteArray)
         ByteArrayToStringNew = t
     End Function
 

@@ -24,7 +24,7 @@ Public Module modResetColours
         Dim ResetRegEx As Regex
 
         ' No colours in RTF ?
-        If Not RTF.Contains("\colortbl ") Then Return RTF
+        If Not RTF.Contains("\colortbl") Then Return RTF
 
         Try
 

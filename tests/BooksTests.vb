@@ -13,8 +13,8 @@ Public Class BooksTests
         File.WriteAllBytes(Path.Combine(Dir, "src", "img", "my pic.png"), {137, 80, 78, 71})
         File.WriteAllBytes(Path.Combine(Dir, "Cover.JPG"), {255, 216, 255})
         Dim book As New clsCreateEpub
-        book.AddPart("1", "Part One", "Dawn", "<p>First & light.</p><p><img src=""img/my pic.png"" alt=""pic""/></p>", False, "", False)
-        book.AddPart("2", "Part One", "Dusk", "<p class='chapter'>Evening</p><p>Night falls.</p>", False, "", False)
+        book.AddPart("dawn", "Part One", "Dawn", "<p>First & light.</p><p><img src=""img/my pic.png?v=3"" alt=""pic""/></p>", False, "", False)
+        book.AddPart("dusk", "Part One", "Dusk", "<p class='chapter'>Evening</p><p>Night falls.</p>", False, "", False)
         Return book
     End Function
 
@@ -32,20 +32,20 @@ Public Class BooksTests
             Dim opfName = container.Descendants().First(Function(e) e.Name.LocalName = "rootfile").Attribute("full-path").Value
             Dim opf = read(opfName)
             Dim items = opf.Descendants().Where(Function(e) e.Name.LocalName = "item").ToDictionary(Function(e) e.Attribute("id").Value, Function(e) e.Attribute("href").Value)
-            ' Every manifest entry is in the zip, and the spine names manifest entries only.
+            ' Every manifest entry is in the zip, and the spine names manifest ids only.
             For Each href In items.Values
                 Assert.NotNull(zip.GetEntry("OEBPS/" & href))
             Next
             Dim spine = opf.Descendants().Where(Function(e) e.Name.LocalName = "itemref").Select(Function(e) items(e.Attribute("idref").Value)).ToArray
-            Assert.Equal({"cover.xhtml", "1.xhtml", "2.xhtml"}, spine)
+            Assert.Equal({"cover.xhtml", "dawn.xhtml", "dusk.xhtml"}, spine)
             Assert.Contains("my pic.png", items.Values)
             Assert.Contains("cover.jpg", items.Values)
             Assert.Equal("A blurb &amp; more", opf.Descendants().First(Function(e) e.Name.LocalName = "description").Value.Replace("&", "&amp;").Replace("&amp;amp;", "&amp;"))
             Dim ncx = read("OEBPS/toc.ncx")
             Assert.Equal({"Cover", "Dawn", "Evening"}, ncx.Descendants().Where(Function(e) e.Name.LocalName = "text" AndAlso e.Parent.Name.LocalName = "navLabel").Select(Function(e) e.Value).ToArray)
-            Dim chapter = read("OEBPS/1.xhtml")
+            Dim chapter = read("OEBPS/dawn.xhtml")
             Assert.Equal("my pic.png", chapter.Descendants().First(Function(e) e.Name.LocalName = "img").Attribute("src").Value)
-            Assert.Contains("First &amp; light.", New StreamReader(zip.GetEntry("OEBPS/1.xhtml").Open()).ReadToEnd)
+            Assert.Contains("First &amp; light.", New StreamReader(zip.GetEntry("OEBPS/dawn.xhtml").Open()).ReadToEnd)
             Assert.NotNull(zip.GetEntry("OEBPS/css/style.css"))
         End Using
     End Sub
@@ -61,12 +61,15 @@ Public Class BooksTests
     <Fact>
     Public Sub WriteAndReadADocx()
         Dim docx = Path.Combine(Dir, "out.docx")
-        Dim markup = "[c][b]Title[/b][/c]" & vbCrLf & "Plain [i]it[/i] [u]b[/u] [s]x[/s]" & vbCrLf & "[pb]" & vbCrLf & "[style=chh]Heading"
+        Dim markup = "[c][b]Title[/b][/c]" & vbCrLf & "Plain [i]it[/i] [u]b[/u] [s]x[/s]" & vbCrLf & "[pb]The lamp was lit." & vbCrLf & "[style=chh]Heading"
         Assert.True(New clsWriteDocX().WriteMarkup(markup, docx, "Liberation Serif", 11))
         Using doc = WordprocessingDocument.Open(docx, False)
             Assert.Empty(New OpenXmlValidator().Validate(doc))
             Assert.Contains("Liberation Serif", doc.MainDocumentPart.Document.InnerXml)
             Assert.Contains("w:val=""22""", doc.MainDocumentPart.Document.InnerXml)
+            ' The text after a page break starts the new page.
+            Dim paras = doc.MainDocumentPart.Document.Body.Elements(Of DocumentFormat.OpenXml.Wordprocessing.Paragraph).ToList
+            Assert.True(paras.FindIndex(Function(p) p.Descendants(Of DocumentFormat.OpenXml.Wordprocessing.Break).Any) < paras.FindIndex(Function(p) p.InnerText.Contains("The lamp was lit.")))
         End Using
         Dim back = New clsReadDocX().ReadFileToMarkup(docx)
         Assert.Contains("[c][b]Title[/b][/c]", back)

@@ -47,6 +47,7 @@ Public Class RTFTests
         Dim marked = modMarkWords.MarkWords(cRTF, rtf, words, Color.Red)
         Assert.Equal("{\rtf1{\fonttbl{\f0 Arial;}}{\colortbl;\red0\green0\blue0;\red255\green0\blue0;}\pard a \cf2 cat\cf0  \cf2 par\cf0 \par}", marked)
         Assert.Equal(2, modColourTable.ColoursInRTF(cRTF, marked))
+        Assert.EndsWith("\pard a \cf0 cat\cf0  \cf0 par\cf0 \par}", modResetColours.ResetSpecificTextColour(cRTF, marked, Color.Red))
         Assert.Equal("{\rtf1{\colortbl;\red255\green0\blue0;}redx}", modResetColours.ResetAllTextColours(cRTF, "{\rtf1{\colortbl;\red255\green0\blue0;}\cf1 red\cf0 x}", Color.Black))
         Assert.Equal("{\rtf1 [s]open[/s]\par}", modMarkSentences.MarkAllSentencesNEW(cRTF, "[s]", "[/s]", "{\rtf1 [s]open\par}"))
     End Sub
@@ -62,6 +63,9 @@ Public Class RTFTests
         Assert.Equal("<p>x</p>", h.ExtractHTMLBody("<html><head><title>t</title></head><body><p>x</p></body></html>"))
         Assert.Equal("a & bc", h.HTMLToPlainTextF("<p>a &amp; b</p><br>c"))
         Assert.Equal("A'", h.HTMLConstToCharF("&#65;&#8217;"))
+        ' Named and numbered entities give the characters themselves; a non-numeric one is dropped.
+        Assert.Equal(ChrW(&H2022) & " " & ChrW(&H2022) & " " & ChrW(&H20AC) & "5 a-b ab", h.HTMLConstToCharF("&bull; &#8226; &#8364;5 a&#8211;b a&#x41;b"))
+        Assert.Equal("Zo" & ChrW(235) & "!", h.ByteArrayToStringNew({90, 111, 235, 33}))
     End Sub
 
     <Fact>

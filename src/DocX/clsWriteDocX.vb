@@ -139,6 +139,8 @@ Public Class clsWriteDocX
 									DocR = NewRun(DocP, RPr)
 								Case "[pb]" ' New paragraph with a page break
 									AddPageBreak(DocB)
+									DocP = NewParagraph(DocB)
+									DocR = NewRun(DocP, RPr)
 								Case Else
 									If strTag.StartsWith("[h") Then
 										HighlightOn(DocR, strTag)

@@ -296,7 +296,7 @@ Public Class clsCreateEpub
                             ' Later passes leave already bare srcs as they are, so running once
                             ' per listed image gives the same result as running once.
                             p.Content = imgSrcRegex.Replace(p.Content, Function(M As Match)
-                                                                           Dim s As String = IO.Path.GetFileName(M.Groups(2).Value.Replace("\", "/"))
+                                                                           Dim s As String = IO.Path.GetFileName(M.Groups(2).Value.Split({"?"c, "#"c})(0).Replace("\", "/"))
                                                                            If colImagelist.ContainsKey(s) Then
                                                                                Return M.Groups(1).Value & s & M.Groups(3).Value
                                                                            Else
@@ -316,8 +316,8 @@ Public Class clsCreateEpub
                     opf_spine_itemref_sortorder += 1
                     ncx_maxdepth += 1
                     ' ncx_maxdepth counts chapters here, not depth; the NCX depth is always
-                    ' written as 1. Every "@" in the template is replaced.
-                    tempTOC_line = opf_toc_line_template.Replace("@", ncx_maxdepth) ' This allows importing of all the TOC lines and the filenames from the opf subdir in a single concat instead of some iterative searches
+                    ' written as 1. The spine line takes the part's ID, as its manifest line does.
+                    tempTOC_line = opf_toc_line_template.Replace("@", p.XhtmlID) ' This allows importing of all the TOC lines and the filenames from the opf subdir in a single concat instead of some iterative searches
                     opf_toc_content.AppendLine(tempTOC_line)
                     tempNavpoints_line = navpoint_line_template
                     tempNavpoints_line = tempNavpoints_line.Replace("@SortOrder@", opf_spine_itemref_sortorder)
