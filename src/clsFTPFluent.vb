@@ -246,13 +246,13 @@ Namespace LibLorbeto
         End Property
 
         ''' <summary>
-        ''' False until OpenConnection has created a client.
+        ''' False until OpenConnection has created a client and the server has accepted the login.
         ''' </summary>
         Private Function Connected() As Boolean
             If FTP Is Nothing Then
                 Return False
             Else
-                Return FTP.IsConnected
+                Return FTP.IsAuthenticated
             End If
         End Function
     End Class

@@ -275,7 +275,7 @@ Public Class clsFile
     Public Function WriteAsciiForced(ByVal Filename As String, ByVal TextString As String) As Boolean
         '-----------------------------------------------------------------
         'Purpose: Same as WriteTextFile but with an alternate return value
-        '   Uses ASCII text regardless of Windows default encoding
+        '   Uses ANSI text (code page 1252, as ReadAsciiForced reads) regardless of Windows default encoding
         '      Writes TextString to file, creating missing folders as necessary
         '       Will delete any existing file first
         'Inputs: Filename - name of ascii text file to save
@@ -287,7 +287,7 @@ Public Class clsFile
             MkMissingDir(PathOnly(Filename))
             ' The folder is created first, so a missing folder does not make the write fail.
             EraseFile(Filename)
-            IO.File.WriteAllText(Filename, TextString, System.Text.Encoding.ASCII)
+            IO.File.WriteAllText(Filename, TextString, VB6TextEncoding)
             Return True
         Catch ex As System.Exception
             WriteAsciiForced = False

@@ -676,7 +676,7 @@ Public Class clsLang
                 ' Strings not in the template are at the bottom.
                 colDictNewLang.Add(vbCrLf, "", Nothing, Nothing)
                 colDictNewLang.Add("# Unknown translation strings - - - - - - - - -", "", Nothing, Nothing)
-                ' vbCrLf items end up as blank lines once AppendLine adds its own newline.
+                ' vbCrLf items end up as blank lines once each line gets its own vbCrLf.
                 colDictNewLang.Add(vbCrLf, "", Nothing, Nothing)
 
                 ' Values that colDictNewLang.Contains does not report and that are neither blank
@@ -700,10 +700,10 @@ Public Class clsLang
 
                 Dim stbTemp As New Text.StringBuilder
                 For i As Integer = colDictNewLang.FirstIndex To colDictNewLang.LastIndex
-                    stbTemp.AppendLine(colDictNewLang.Item(i))
+                    stbTemp.Append(colDictNewLang.Item(i) & vbCrLf)
                 Next
                 ' Each file is written back the way it was read: Unicode when IsUnicodeFile
-                ' reported so, otherwise ASCII. The template is always read as Unicode.
+                ' reported so, otherwise ANSI (code page 1252). The template is always read as Unicode.
                 If blnHadBOM = True Then
                     cFile.WriteUnicodeForced(strPathAndName, stbTemp.ToString)
                 Else

@@ -83,6 +83,8 @@ Public Class clsSettingNew(Of t)
             strValue = modXMLGlobal.cXML.EncloseBool(CBool(mvarValue), strValTag)
         ElseIf TypeOf mvarValue Is Date Then
             strValue = modXMLGlobal.cXML.EncloseDate(CDate(mvarValue), strValTag)
+        ElseIf TypeOf mvarValue Is System.Drawing.Color Then
+            strValue = modXMLGlobal.cXML.EncloseColour(CType(mvarValue, System.Drawing.Color), strValTag)
         Else
             ' Numbers are written as they are, the way the Extract* calls of CreateFromXML read them.
             strValue = modXMLGlobal.cXML.Enclose(CStr(mvarValue), strValTag)

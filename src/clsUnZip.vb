@@ -135,6 +135,7 @@ Public Class clsUnZip
             mZipFiles.Add(entry, Nothing, Nothing, Nothing)
             mFileNames.Add(entry.FullName, Nothing, Nothing, Nothing)
         Next
+        fs.Close()
     End Sub
 
     Private Function ExtractFile(ByVal strFile() As String, ByVal szDest As String) As Boolean

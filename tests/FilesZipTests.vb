@@ -113,6 +113,8 @@ Public Class FilesZipTests
         Assert.True(unz.UnPack({"one.txt", "three.txt"}, Path.Combine(Dir, "two")))
         Assert.Equal("changed", File.ReadAllText(Path.Combine(Dir, "two", "one.txt")))
         Assert.Equal("3", New clsUnzipToString().UnzipToString(zipName, "three.txt"))
+        ' A listed archive is not held open.
+        Assert.True(New clsZipFile().Zip(zipName, MakeFile("four.txt", "4"), Dir))
     End Sub
 
     <Fact>
@@ -150,9 +152,10 @@ Public Class FilesZipTests
         vz.AddEntries(Path.Combine(Dir, "w"), "txt", Path.Combine(Dir, "w"), False)
         Assert.True(vz.MakeZipFile)
         Assert.True(New LibLorbeto.ValreVan.clsZipFile().Zip(zipName, MakeFile("w/d.txt", "d"), Path.Combine(Dir, "w")))
+        Dim listed As New LibLorbeto.ValreVan.clsUnZip(zipName)
+        Assert.True(listed.UnPack("d.txt", Path.Combine(Dir, "u")))
+        Assert.Equal("d", File.ReadAllText(Path.Combine(Dir, "u", "d.txt")))
         Call New LibLorbeto.ValreVan.clsDelete().DeleteFromZip(zipName, "b/c.txt")
         Assert.Equal({"a.txt", "d.txt"}, list.ListFilesInZip(zipName).OrderBy(Function(s) s).ToArray)
-        Assert.True(New LibLorbeto.ValreVan.clsUnZip(zipName).UnPack("d.txt", Path.Combine(Dir, "u")))
-        Assert.Equal("d", File.ReadAllText(Path.Combine(Dir, "u", "d.txt")))
     End Sub
 End Class

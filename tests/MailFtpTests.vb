@@ -26,6 +26,8 @@ Public Class MailFtpTests
         accounts.MoveToTop(third.ID)
         Assert.Equal("Third", accounts.FirstAccount.Title)
         accounts.MoveToBottom(third.ID)
+        accounts.MoveToTop("99")
+        accounts.MoveToBottom("99")
         Assert.Equal({"First", "Second", "Third"}, accounts.Cast(Of clsAccount).Select(Function(a) a.Title).ToArray)
         Assert.True(accounts.SaveAccounts())
         Assert.DoesNotContain("secret", File.ReadAllText(Path.Combine(Dir, "SMTP.xml")))
@@ -119,5 +121,10 @@ Public Class MailFtpTests
         ftp.CloseConnection()
         Assert.False(ftp.UploadFile(local))
         Assert.Equal("Not connected", ftp.MessageString)
+        ' A refused login leaves the client unconnected too.
+        Dim refused As New clsFTPFluent
+        Assert.False(refused.OpenConnection("127.0.0.1", CInt(Setting("FTP_PORT")), Setting("FTP_USER"), "wrong", False))
+        Assert.False(refused.UploadFile(local))
+        Assert.Equal("Not connected", refused.MessageString)
     End Sub
 End Class

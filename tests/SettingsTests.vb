@@ -105,6 +105,10 @@ Public Class SettingsTests
         Dim dBack As New clsSettingNew(Of Date)("", Date.MinValue)
         dBack.CreateFromXML(d.DataAsXML)
         Assert.Equal(New Date(2024, 1, 2), dBack.Value)
+        Dim paper As New clsSettingNew(Of Drawing.Color)("Paper", Drawing.Color.FromArgb(255, 250, 240, 230))
+        Dim paperBack As New clsSettingNew(Of Drawing.Color)("", Drawing.Color.Empty)
+        Assert.True(paperBack.CreateFromXML(paper.DataAsXML))
+        Assert.Equal(paper.Value.ToArgb, paperBack.Value.ToArgb)
         Dim pair As New clsSetting
         Assert.True(pair.CreateFromXML("<Key>k</Key><Value>v</Value>"))
         Assert.Equal("v", CStr(pair.Value))

@@ -38,9 +38,11 @@ Public Class SpellLangTests
         Write("Languages/fr.txt", "# French", "Français", "Open||Ouvrir", "Save file||Enregistrer")
         Write("Languages/de.txt", "Deutsch", "Open||Öffnen")
         Write("Languages/Template.txt", "English", "Open||", "Save file||")
+        ' An ANSI (code page 1252) file, with no byte-order mark.
+        File.WriteAllBytes(Path.Combine(Dir, "Languages", "es.txt"), System.Text.Encoding.Latin1.GetBytes("Espa" & ChrW(241) & "ol" & vbCrLf & "Open||Abrir" & vbCrLf))
         Dim lang As New clsLang
         lang.Init(Dir)
-        Assert.Equal(2, lang.LanguageCount)
+        Assert.Equal(3, lang.LanguageCount)
         lang.SetLanguage("Français")
         Assert.Equal("Français", lang.CurrentLanguage)
         Assert.Equal("Ouvrir ", lang.GetTranslation("Open "))
@@ -56,5 +58,12 @@ Public Class SpellLangTests
         Dim de = File.ReadAllText(Path.Combine(Dir, "Languages", "de.txt"))
         Assert.Contains("Open||Öffnen", de)
         Assert.Contains("# Quit||Quit", de)
+        ' Conformed files load again: the Unicode one line by line, the ANSI one with its accents.
+        Dim again As New clsLang
+        again.Init(Dir)
+        again.SetLanguage("Deutsch")
+        Assert.Equal("Öffnen", again.GetTranslation("Open"))
+        again.SetLanguage("Espa" & ChrW(241) & "ol")
+        Assert.Equal("Abrir", again.GetTranslation("Open"))
     End Sub
 End Class

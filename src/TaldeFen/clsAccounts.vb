@@ -295,7 +295,7 @@ Namespace LibLorbeto.TaldeFen
 
 				cThisOne = Me.Account(ID)
 
-				If cThisOne IsNot Nothing Then
+				If cThisOne.ID <> -1 Then
 
 					colAccounts.Remove(ID)
 					' The account is re-added under the same key so lookups by ID keep working.
@@ -315,7 +315,7 @@ Namespace LibLorbeto.TaldeFen
 
 				cThisOne = Me.Account(ID)
 
-				If cThisOne IsNot Nothing Then
+				If cThisOne.ID <> -1 Then
 
 					colAccounts.Remove(ID)
 					colAccounts.Add(cThisOne, ID)

@@ -168,6 +168,7 @@ Namespace LibLorbeto.ValreVan
                 mZipFiles.Add(x, "", Nothing, Nothing)
                 mFileNames.Add(x.FullName, "", Nothing, Nothing)
             Next
+            fs.Close()
         End Sub
 
         Private Function ExtractFile(strFile As String(), szDest As String) As Boolean
