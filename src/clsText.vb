@@ -1200,8 +1200,8 @@ Public Class clsText
                 ' there are no more matches, so save the rest of the string
                 If LastLoc > 0 Then
                     ' LastLoc holds the last marker found, because Loc is already 0 when the loop
-                    ' ends; the rest starts after the whole marker.
-                    sb.Append(txtString.Substring(LastLoc + Marker.Length - 1))
+                    ' ends; LastTag already points just past that whole marker.
+                    sb.Append(txtString.Substring(LastTag))
                 End If
             Catch ex As Exception
                 ' An error here is logged, and the partly built text is returned instead of being
