@@ -123,7 +123,9 @@ Partial Public Class clsBaseDB(Of t As {New, clsBaseExtendedIFace})
     End Function
     Public Overridable Function Save(Filename As String) As Boolean
         Try
-            If cFile.WriteUnicodeForced(Filename, DataAsXML) Then
+            ' DataAsXML gives "" when writing fails; the file is then left as it was.
+            Dim sXML As String = DataAsXML
+            If sXML <> "" AndAlso cFile.WriteUnicodeForced(Filename, sXML) Then
                 Save = True
                 Exit Function
             End If

@@ -62,6 +62,10 @@ Public Class CoreTests
         Dim col As New clsCollection(Of String)
         XML.ExtractAllBetween("<a>1</a><a>2</a><a>1</a><a></a>", "<a>", "</a>", col, True)
         Assert.Equal({"1", "2"}, col.ToArray)
+        col.Clear()
+        XML.ExtractAllBetweenOld("<a></a><a>xy</a>", "<a>", "</a>", col, False)
+        Assert.Equal({"xy"}, col.ToArray)
+        Assert.Equal({"<a>1</a>"}, XML.ExtractXMLArray("<a>1</a>", ""))
         Assert.Equal({"<a>1</a>", "<a>2</a>", ""}, XML.ExtractXMLArray("<a>1</a><a>2</a>", "</a>"))
         ' A "?" ends the MIME64 text; everything before it is decoded.
         Assert.Equal("hello", System.Text.Encoding.UTF8.GetString(XML.DecodeMime64String(XML.EncodeMime64String("hello", True) & "?x")))
@@ -104,6 +108,9 @@ Public Class CoreTests
         Dim list As New List(Of Version) From {New Version(2, 0), New Version(1, 5)}
         list.Sort(New clsComparer(Of Version)("Major", clsComparer(Of Version).SortOrder.Ascending))
         Assert.Equal(1, list(0).Major)
+        Dim names As New List(Of Tuple(Of String)) From {Tuple.Create("b"), Tuple.Create(Of String)(Nothing), Tuple.Create("a")}
+        names.Sort(New clsComparer(Of Tuple(Of String))("Item1", clsComparer(Of Tuple(Of String)).SortOrder.Ascending))
+        Assert.Equal({Nothing, "a", "b"}, names.Select(Function(n) n.Item1).ToArray)
         Assert.Equal(1, New clsCompareStrings().Compare("b", "a"))
     End Sub
 

@@ -23,6 +23,17 @@ Public Class Person
     End Sub
 End Class
 
+' A record that cannot be written.
+Public Class Unwritable
+    Inherits clsBaseKeyWithArrays
+    Public Sub New()
+        MyBase.New("Person")
+    End Sub
+    Public Overrides Function DataAsXML() As String
+        Throw New IOException("not writable")
+    End Function
+End Class
+
 Public Class RecordTests
     Inherits TempFolderTest
 
@@ -31,9 +42,14 @@ Public Class RecordTests
         Dim r As New Chapter With {.ID = 5, .Title = "One & Two", .DescText = "desc", .Tags = "a;b", .AKA = "x;y", .Notes = "n", .SortOrder = 3}
         r.cFields.Bool("Done") = True
         r.cFields.Int("Words") = -5
+        ' Numbers and dates are written under a comma-decimal culture and read back under another.
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("de-DE")
         r.cFields.Float("Ratio") = 1.5
         r.cFields.DateTime("When") = New Date(2024, 2, 29, 10, 30, 0)
+        Globalization.CultureInfo.CurrentCulture = culture
         r.cFields.Str("Mood") = "calm"
+        r.cFields.Str("Zero") = "0"
         r.cFields.AddToCollection("my_list", "p")
         r.cFields.AddToCollection("my_list", "p")
         r.cFields.AddToCollection("my_list", "q")
@@ -47,6 +63,8 @@ Public Class RecordTests
         Assert.Equal(1.5, back.cFields.Float("Ratio"))
         Assert.Equal(New Date(2024, 2, 29, 10, 30, 0), back.cFields.DateTime("When"))
         Assert.Equal("calm", back.Strs("Mood"))
+        Assert.Equal("0", back.Strs("Zero"))
+        Assert.True(back.cFields.Bool("Missing", True))
         Assert.Equal({"p", "q"}, back.cFields.Collection("my_list").ToArray)
         Assert.True(back.cFields.RemoveFromCollection("my_list", "p"))
         Assert.Equal("v", back.cValues("k"))
@@ -104,6 +122,10 @@ Public Class RecordTests
         Assert.Equal({"ann", "bob"}, db.Select(Function(p) p.Key).ToArray)
         Dim file = Path.Combine(Dir, "people.xml")
         Assert.True(db.Save(file))
+        ' A store that cannot be written leaves the file as it was.
+        Dim broken As New clsBaseKeyDB(Of Unwritable)("People")
+        broken.Add(New Unwritable With {.Key = "x"})
+        Assert.False(broken.Save(file))
         Dim loaded As New clsBaseKeyDB(Of Person)("People")
         Assert.True(loaded.Load(file))
         Assert.Equal({"Annie", "Nan"}, loaded.Item("ann").AKAArray)

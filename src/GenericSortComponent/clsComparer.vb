@@ -44,12 +44,13 @@ Public NotInheritable Class clsComparer(Of T)
     prop2 = PropInfo.GetValue(y, Nothing)
 
     'For ascending order use 
+    ' The default comparer puts Nothing before any value.
     If mvarSortOrder = SortOrder.Ascending Then
-      Return prop1.CompareTo(prop2)
+      Return Comparer.Default.Compare(prop1, prop2)
     Else
       ' Swapping the operands reverses the order without negating a CompareTo result that could be
       ' Integer.MinValue.
-      Return prop2.CompareTo(prop1)
+      Return Comparer.Default.Compare(prop2, prop1)
     End If
   End Function
 

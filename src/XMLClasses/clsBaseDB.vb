@@ -150,7 +150,9 @@ Public Class clsBaseDB(Of t As {clsBaseExtendedIFace, New})
 
     Public Overridable Function Save(Filename As String) As Boolean
         Try
-            If cFile.WriteUnicodeForced(Filename, Me.DataAsXML) = True Then
+            ' DataAsXML gives "" when writing fails; the file is then left as it was.
+            Dim sXML As String = Me.DataAsXML
+            If sXML <> "" AndAlso cFile.WriteUnicodeForced(Filename, sXML) = True Then
                 Return True
             End If
         Catch ex As Exception

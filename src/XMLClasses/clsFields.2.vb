@@ -50,12 +50,14 @@ Public Class clsFields
     End Sub
 
     ''' <summary>
-    ''' Reading gives False when the field is missing, empty or "0"; any other stored text reads as
-    ''' True. Writing always stores "1" or "0".
+    ''' Reading gives DefaultValue when the field is missing, and False when it is empty or "0"; any
+    ''' other stored text reads as True. Writing always stores "1" or "0".
     ''' </summary>
     Default Public Property Bool(Name As String, Optional DefaultValue As Boolean = False) As Boolean
         Get
-            If Me.Field(Name, "") = "" Or Me.Field(Name, "") = "0" Then
+            ' A missing field reads as DefaultValue.
+            Dim strTest As String = Me.Field(Name, If(DefaultValue, "1", ""))
+            If strTest = "" Or strTest = "0" Then
                 Return False
             Else
                 Return True
@@ -210,19 +212,14 @@ Public Class clsFields
         Dim bolOK As Boolean = False
         Dim colCol As clsCollection(Of String)
         Dim intPos As Integer
-        Dim strFieldName As String
         Try
             'Get the correct collection
             colCol = Collection(CollectionName)
             intPos = IndexInCollection(colCol, Value)
             If intPos > -1 Then
-                ' For example, list "Phones" at position 2 gives the field name "Phones_COLVAR_2".
-                strFieldName = CollectionName & ColSuffix & intPos
-                If colFields.Contains(strFieldName) Then
-                    colFields.Remove(strFieldName)
-                    colCol.Remove(intPos)
-                    bolOK = True
-                End If
+                ' List entries are kept in their collection, not in colFields.
+                colCol.Remove(intPos)
+                bolOK = True
             End If
         Catch ex As Exception
             Throw ex
@@ -331,9 +328,9 @@ Public Class clsFields
         'This converts the fieldname: "Collection_x"
         'to the ColectionName which must be "Collection"
         Try
-            ' Only the text before the first "_" is kept, so "Phones_COLVAR_3" gives "Phones".
-            ' Returns "" when there is no "_".
-            Return strFieldName.Substring(0, strFieldName.IndexOf("_"))
+            ' The text before the suffix is kept, so "My_Phones_COLVAR_3" gives "My_Phones".
+            ' Returns "" when there is no suffix.
+            Return strFieldName.Substring(0, strFieldName.IndexOf(ColSuffix))
         Catch ex As Exception
             Return ""
         End Try

@@ -59,7 +59,8 @@ Public Class clsFields
 
     Default Public Property Bool(ByVal Name As String, Optional ByVal DefaultValue As Boolean = False) As Boolean
         Get
-            Dim strTest As String = Field(Name)
+            ' A missing field reads as DefaultValue.
+            Dim strTest As String = Field(Name, If(DefaultValue, "1", ""))
             If strTest = "" Or strTest = "0" Then
                 Return False
             Else
@@ -94,12 +95,12 @@ Public Class clsFields
 
     Public Property Float(ByVal Name As String, Optional ByVal DefaultValue As Double = 0) As Double
         Get
-            ' ToString and CDbl both use the current culture. A value written under one decimal
-            ' separator may not read back under another.
-            Return CDbl(Field(Name, DefaultValue))
+            ' Written and read with the invariant culture, so a file reads back the same under any
+            ' decimal separator.
+            Return Double.Parse(Field(Name, DefaultValue.ToString(Globalization.CultureInfo.InvariantCulture)), Globalization.CultureInfo.InvariantCulture)
         End Get
         Set(ByVal value As Double)
-            Field(Name) = value.ToString()
+            Field(Name) = value.ToString(Globalization.CultureInfo.InvariantCulture)
         End Set
     End Property
 
@@ -108,7 +109,7 @@ Public Class clsFields
             Dim d As Date
             Try
                 Dim sD As String = Field(Name)
-                d = Date.Parse(sD)
+                d = Date.Parse(sD, Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
                 ' A missing or unparsable value yields the OLE Automation base date.
                 d = Date.FromOADate(0)
@@ -117,9 +118,9 @@ Public Class clsFields
         End Get
         Set(ByVal value As Date)
             Try
-                Field(Name) = value.ToString()
+                Field(Name) = value.ToString(Globalization.CultureInfo.InvariantCulture)
             Catch ex As Exception
-                Field(Name) = Date.FromOADate(0).ToString()
+                Field(Name) = Date.FromOADate(0).ToString(Globalization.CultureInfo.InvariantCulture)
             End Try
         End Set
     End Property
@@ -129,10 +130,10 @@ Public Class clsFields
             Dim sDate As String = Field(Name)
             ' An empty value returns Date's default value, not the base date used by
             ' DateTimeValue.
-            If sDate.Length = 0 Then Return Nothing Else Return Convert.ToDateTime(Field(Name))
+            If sDate.Length = 0 Then Return Nothing Else Return Convert.ToDateTime(Field(Name), Globalization.CultureInfo.InvariantCulture)
         End Get
         Set(ByVal value As Date)
-            Field(Name) = Convert.ToString(value)
+            Field(Name) = Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
         End Set
     End Property
 
@@ -308,10 +309,9 @@ Public Class clsFields
                             s = Mid(s, Instr(s, ">", CompatStd.CompareMethod.Text) + 1)
                             oField.Value = s
 
-                            ' Empty values and "0" are skipped on load. Bool and Int write false
-                            ' and zero as "", so skipping them reads back the same as a stored
-                            ' value.
-                            If oField.Name.Length > 0 And oField.Value.Length > 0 And oField.Value <> "0" Then
+                            ' Empty values are skipped on load. Bool and Int write false and zero
+                            ' as "", so skipping them reads back the same as a stored value.
+                            If oField.Name.Length > 0 And oField.Value.Length > 0 Then
 
                                 If colFields.Contains(oField.Name) Then colFields.Remove(oField.Name)
 

@@ -1622,7 +1622,8 @@ Namespace LibLorbeto.XMLClasses
                     ' keeps its separator at the end, and the text after the last separator
                     ' becomes the final part.
                     foundIndex = strData.IndexOf(sep, startIndex, StringComparison.CurrentCultureIgnoreCase)
-                    If foundIndex = -1 Then
+                    ' An empty sep splits nothing: the whole text is the one part.
+                    If foundIndex = -1 OrElse sepLength = 0 Then
                         parts.Add(strData.Substring(startIndex))
                         Exit Do
                     End If
@@ -1821,7 +1822,8 @@ Namespace LibLorbeto.XMLClasses
                     ' x equal to i means the open tag is followed directly by the close tag, with
                     ' no content between them.
                     If x = i Then
-                        i = i + 1
+                        ' The next open tag is searched for from the close tag on.
+                        i = CompatStd.Instr(x + 1, strContent, OpenTag, CompatStd.CompareMethod.Text)
                     Else
 
                         strTemp = strContent.Substring(i, x - i)

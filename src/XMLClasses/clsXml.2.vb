@@ -128,7 +128,7 @@ Public Class clsXml
         End If
 
     End Function
-    Public Sub RemoveChar(ByVal StringtoStrip As String, ByVal Character As String)
+    Public Sub RemoveChar(ByRef StringtoStrip As String, ByVal Character As String)
 
         If Character <> "" Then
             StringtoStrip = CompatStd.Replace(StringtoStrip, Character, "", 1, -1, CompatStd.CompareMethod.Text)
@@ -793,7 +793,7 @@ Public Class clsXml
                         DataArray(ItemNum) = strData.Substring(LastPos)
                     End If
                     ItemNum += 1
-                    LastPos = ThisPos + SingleLen
+                    LastPos = ThisPos + SingleLen - 1
                 Next
                 MySplit = True
             End If
@@ -847,7 +847,7 @@ Public Class clsXml
             ' CR and LF are stripped separately, so CRLF, CR-only and LF-only wrapping all decode.
             Content = Content.Replace(modCompatGlobals.vbLf, "")
             If Content.Contains("?") Then
-                Content = Content.Substring(0, Content.IndexOf("?") - 1)
+                Content = Content.Substring(0, Content.IndexOf("?"))
             End If
 
             data = DecodeMime64ToArray(Content)

@@ -99,7 +99,11 @@ Public Class clsBaseKeyDB(Of t As {IBaseKey, New})
                 If CompatStd.Instr(1, SA(i), InnerTag, CompatStd.CompareMethod.Text) > 0 Then
                     'This is a term key
                     [cObj] = New t
-                    [cObj].CreateFromXML(SA(i))
+                    Try
+                        [cObj].CreateFromXML(SA(i))
+                    Catch ex As Exception
+                        ' A record that cannot be read has no key, so Add below refuses it.
+                    End Try
                     ' A record that cannot be added is logged and reading goes on, but the overall
                     ' result becomes False.
                     If Not Add([cObj]) Then
@@ -164,7 +168,9 @@ Public Class clsBaseKeyDB(Of t As {IBaseKey, New})
     End Function
     Public Overridable Function Save(Filename As String) As Boolean
         Try
-            If cFile.WriteUnicodeForced(Filename, DataAsXML) Then
+            ' DataAsXML gives "" when writing fails; the file is then left as it was.
+            Dim sXML As String = DataAsXML
+            If sXML <> "" AndAlso cFile.WriteUnicodeForced(Filename, sXML) Then
                 Save = True
                 Exit Function
             End If
