@@ -96,9 +96,8 @@ Namespace LibLorbeto
             For Each m As Match In r.Matches(strXML)
                 Dim Key As String = m.Groups(1).Value
                 Dim Value As String = HttpUtility.UrlDecode(m.Groups(2).Value)
-                ' Dictionary.Add throws if the key is already present, for example when Clearfirst
-                ' is False and the key exists.
-                mvarValues.Add(Key, Value)
+                ' A key that is already present, when Clearfirst is False, takes the loaded value.
+                mvarValues(Key) = Value
             Next
 
             Return True

@@ -35,6 +35,7 @@ Public Class MailFtpTests
 
         Dim loaded As New clsAccounts(Dir)
         Assert.True(loaded.LoadAccounts())
+        Assert.True(cPOP3Servers.LoadServers())
         Assert.Equal(3, loaded.Count)
         Dim first = loaded.FirstActiveAccount
         Assert.Equal("First", first.Title)

@@ -68,6 +68,9 @@ Public Class RecordTests
         Assert.Equal({"p", "q"}, back.cFields.Collection("my_list").ToArray)
         Assert.True(back.cFields.RemoveFromCollection("my_list", "p"))
         Assert.Equal("v", back.cValues("k"))
+        back.cValues("k") = "old"
+        Assert.True(back.cValues.CreateFromXML(r.cValues.DataAsXML, False))
+        Assert.Equal("v", back.cValues("k"))
     End Sub
 
     <Fact>
