@@ -62,7 +62,8 @@ Public Class clsDelay
     Dim CurrentTime As Double
 
     CurrentTime = Date.Now.TimeOfDay.TotalMilliseconds
-    If CurrentTime > LastTime Then
+    ' A time well before the last one means the clock passed midnight, which also raises it.
+    If CurrentTime > LastTime Or CurrentTime < LastTime - 300 Then
       ' This raises the event at most once per 300 ms.
       RaiseEvent DoEventNow() : LastTime = CurrentTime + 300
     End If

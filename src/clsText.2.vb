@@ -31,7 +31,7 @@ Public Class clsText
             ' Each word may be followed by an optional apostrophe and one letter or digit before
             ' the closing boundary, so "dog" also matches "dog's" and "dogs". Escape makes regex
             ' characters in the word match literally.
-            Dim myRegex As New RegularExpressions.Regex("(?-i)" & "(\b)" & strWord & "('?[A-Za-z0-9]?)" & "(\b)", myOptions)
+            Dim myRegex As New RegularExpressions.Regex("(\b)" & strWord & "('?[A-Za-z0-9]?)" & "(\b)", myOptions)
             Dim myMatches As RegularExpressions.MatchCollection
             myMatches = myRegex.Matches(strText)
             For Each myMatch As RegularExpressions.Match In myMatches
@@ -432,7 +432,7 @@ Public Class clsText
 
         Try
             If BodyText.EndsWith(StringToFind, strType) Then Return ""
-            l = InStrRev(BodyText, StringToFind, , CompareMethod.Binary)
+            l = InStrRev(BodyText, StringToFind, , If(MatchCase, CompareMethod.Binary, CompareMethod.Text))
             If l > 0 Then
                 BodyText = BodyText.Substring(l + StringToFind.Length - 1)
             End If
@@ -504,7 +504,7 @@ Public Class clsText
         Try
             Dim strResult As New StringBuilder
             Dim strValid As String = " A-Za-z0-9"
-            If AlsoRetain.Length > 0 Then strValid &= RegularExpressions.Regex.Escape(AlsoRetain)
+            If AlsoRetain.Length > 0 Then strValid &= RegularExpressions.Regex.Escape(AlsoRetain).Replace("-", "\-").Replace("]", "\]")
             Dim myRegex As New RegularExpressions.Regex("[" & strValid & "]")
             Dim myMatches As RegularExpressions.MatchCollection = myRegex.Matches(StringToClean)
             For Each myMatch As RegularExpressions.Match In myMatches
@@ -1097,11 +1097,15 @@ Public Class clsText
 
             arrChunks = Split(Markup, OpenBlock, False)
             If arrChunks.Length > 1 Then
+                Dim IsFirst As Boolean = True
                 For Each strChunk In arrChunks
                     ' Only the text before the first CloseBlock in a chunk gets the replacement;
                     ' CloseBlock and everything after it are kept. Example: chunk "x-y]rest" with
                     ' CloseBlock "]" gives p = 4, strFind "x-y" and strChunk "]rest".
-                    If strChunk.Contains(CloseBlock) Then
+                    If IsFirst Then
+                        ' The first chunk comes before any OpenBlock, so it is kept as it is.
+                        IsFirst = False
+                    ElseIf strChunk.Contains(CloseBlock) Then
                         p = InStr(strChunk, CloseBlock, CompareMethod.Text)
                         strFind = Left(strChunk, p - 1)
                         strChunk = Mid(strChunk, p)
@@ -1109,6 +1113,9 @@ Public Class clsText
                         strFind = Replace(strFind, Lookfor, ReplaceWith)
                         ' Split removed OpenBlock from the chunk, so it is put back in front.
                         strChunk = OpenBlock & strFind & strChunk
+                    Else
+                        ' A block that is never closed is kept, OpenBlock included, as it is.
+                        strChunk = OpenBlock & strChunk
                     End If
                     strResult.Append(strChunk)
                 Next
@@ -1168,8 +1175,8 @@ Public Class clsText
     End Function
 
     ''' <summary>
-    ''' Returns the 1-based start of each match, ignoring case. Searching again from j + 1 includes
-    ''' overlapping matches. Both strings must be non-empty or an exception is thrown.
+    ''' Returns the 1-based start of each match, ignoring case. Searching again past the match skips
+    ''' overlapping matches, as the array size counts. Both strings must be non-empty or an exception is thrown.
     ''' </summary>
     Public Function FindEvery(ByVal strToSearch As String, ByVal strToFind As String) As Integer()
         Dim c As Integer
@@ -1178,8 +1185,8 @@ Public Class clsText
 
         If strToFind.Length = 0 Or strToSearch.Length = 0 Then Throw New Exception("Both strings must contain something")
         'This code is designed to count the maximum length of the integer array it spits out rather than the number of locations actually found.
-        c = strToSearch.Replace(strToFind, "").Length
-        ' The array size comes from how much text a plain Replace removes. Example: "abab" with
+        c = Replace(strToSearch, strToFind, "").Length
+        ' The array size comes from how much text a case-insensitive Replace removes. Example: "abab" with
         ' "ab" leaves length 0, so c = (4 - 0) / 2 = 2.
         c = CInt((strToSearch.Length - c) / strToFind.Length)   'Count of possible locations
         Dim arrResult() As Integer
@@ -1192,7 +1199,7 @@ Public Class clsText
         Do Until j <= 0
             arrResult(i) = j
             i += 1
-            j = InStr(j + 1, strToSearch, strToFind, CompareMethod.Text)
+            j = InStr(j + strToFind.Length, strToSearch, strToFind, CompareMethod.Text)
         Loop
         Return arrResult
     End Function

@@ -174,9 +174,9 @@ Public Class clsText
 
     Public Function ContainsWholeWord(Parent As String, Child As String) As Boolean
         If Child.Trim.Length > 0 Then
-            ' Child goes into the pattern as written, so characters such as "." or "(" keep their
-            ' regex meaning. A blank Child gives False.
-            Dim RegX As New System.Text.RegularExpressions.Regex("\b" & Child & "\b", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            ' Child is escaped, so characters such as "." or "(" match only themselves. A blank Child
+            ' gives False.
+            Dim RegX As New System.Text.RegularExpressions.Regex("\b" & System.Text.RegularExpressions.Regex.Escape(Child) & "\b", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
             Return RegX.Match(Parent).Success
         Else
             Return False
@@ -315,7 +315,7 @@ Public Class clsText
         If String.IsNullOrEmpty(Chars) Then Return Content
 
         ' Escape regex-special characters within `Chars`
-        Dim EscapedChars = RegularExpressions.Regex.Escape(Chars).Replace("-", "\-")
+        Dim EscapedChars = RegularExpressions.Regex.Escape(Chars).Replace("-", "\-").Replace("]", "\]")
 
         ' Match any characters from the set `Chars` 1+ times at the end of the string
         Dim Pattern = "[" & EscapedChars & "]+$"
@@ -549,7 +549,7 @@ Public Class clsText
             If String.IsNullOrEmpty(StringToClean) Then Return ""
             Dim patt As String = If(RetainUnicode, "\p{L}\p{N} ", "A-Za-z0-9 ")
             If Not String.IsNullOrEmpty(AlsoRetain) Then
-                patt = patt & RegularExpressions.Regex.Escape(AlsoRetain).Replace("-", "\-")
+                patt = patt & RegularExpressions.Regex.Escape(AlsoRetain).Replace("-", "\-").Replace("]", "\]")
             End If
             ' The characters go into a negated class, so everything outside letters, digits, space
             ' and AlsoRetain is removed, and the result is then trimmed. "Hi, there_1!" with "_"
@@ -995,7 +995,8 @@ Public Class clsText
 
             ' Simplify some characters: lf, cr, hyphen, endash, emdash become spaces (only includes hyphen if its presence signifies a 1-word hyphenated compound);
             ' strings of multiple consecutive spaces conflate to one space, and the result is trimmed.
-            Result = RegularExpressions.Regex.Replace(Result, "[ \r\n\u0096\u0097" & If(HyphenatedEqualsOneWord, "", "\-") & "]", " ")
+            ' The dashes are the Unicode ones and their code page 1252 bytes read one for one.
+            Result = RegularExpressions.Regex.Replace(Result, "[ \r\n\u2013\u2014\u0096\u0097" & If(HyphenatedEqualsOneWord, "", "\-") & "]", " ")
             Result = RegularExpressions.Regex.Replace(Result, " +", " ").Trim()
 
             ' Short-circuit: "" -> 0 words.
@@ -1225,8 +1226,12 @@ Public Class clsText
             Dim aMarkUp() As String = Split(Markup, OpenBlock, False)
             Dim s As New System.Text.StringBuilder
             If aMarkup.Length > 1 Then
+                Dim IsFirst As Boolean = True
                 For Each m In aMarkup
-                    If m.Contains(CloseBlock) Then
+                    If IsFirst Then
+                        ' The first piece comes before any OpenBlock, so it is kept as it is.
+                        IsFirst = False
+                    ElseIf m.Contains(CloseBlock) Then
                         Dim pos As Integer
                         Dim CurrentString As String
                         pos = Instr(m, CloseBlock, CompareMethod.Text)
@@ -1237,6 +1242,9 @@ Public Class clsText
                         CurrentString = Replace(CurrentString, Lookfor, ReplaceWith)
                         ' Split removed OpenBlock, so it is put back in front of the piece.
                         m = OpenBlock & CurrentString & m
+                    Else
+                        ' A block that is never closed is kept, OpenBlock included, as it is.
+                        m = OpenBlock & m
                     End If
                     s.Append(m)
                 Next

@@ -35,6 +35,12 @@ Public Class CoreTests
         Assert.Equal({5, 17}, Text.GetWordLocations("The cat saw the Cat", Words("cat"), False).Select(Function(m) m.Loc).ToArray)
         Assert.Equal("b", Text.KeepStringAfter("aXb", "x", False))
         Assert.Equal("a<b>b</b>c", Text.ReplaceAlternatingMarkers("a**b**c", "**", "<b>", "</b>"))
+        Assert.Equal("a]b", Text.RemoveNonAlphaNumericF("a]b!", "]"))
+        Assert.False(Text.ContainsWholeWord("see axb", "a.b"))
+        Assert.Equal(2, Text.Wordcount("one" & ChrW(&H2013) & "two"))
+        Dim blocks = "a]z[x-y]b[c-d"
+        Assert.True(Text.ReplaceWithinBlocks(blocks, "[", "]", "-", "+"))
+        Assert.Equal("a]z[x+y]b[c-d", blocks)
     End Sub
 
     <Fact>

@@ -19,6 +19,7 @@ Public Class FindDateCryptTests
         Assert.Equal({12, 8, 4, 0}, Finder("cat cat cat cat", "cat", SearchDirection.Backwards).FindAll().Select(Function(m) m.Loc).ToArray)
         f = Finder("a cat, category", "@Regex c\w+")
         Assert.Equal({"cat", "category"}, f.FindAll().Select(Function(m) m.strMatch).ToArray)
+        Assert.Equal({3}, Finder("a b", "@Regex $").FindAll().Select(Function(m) m.Loc).ToArray)
         Dim whole As New clsFind
         whole.SetText("category cat")
         whole.SetupSearch(New FindOptions With {.EnteredSearchString = "Cat", .WholeWord = True, .Sensitive = True, .Direction = SearchDirection.Forwards}, True)

@@ -130,7 +130,8 @@ Public Class clsFind
 
 
 		m = r.Match(Content, StartFrom)
-		If m.Success Then
+		' An empty match where the last match was is no new match: the search can go no further.
+		If m.Success AndAlso Not (m.Length = 0 AndAlso m.Index = Loc) Then
 			Loc = m.Index
 			StartFrom = m.Index
 			MatchValue = m.Value
