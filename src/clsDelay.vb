@@ -62,8 +62,9 @@ Public Class clsDelay
     Dim CurrentTime As Double
 
     CurrentTime = Date.Now.TimeOfDay.TotalMilliseconds
-    ' A time well before the last one means the clock passed midnight, which also raises it.
-    If CurrentTime > LastTime Or CurrentTime < LastTime - 300 Then
+    ' A time well before the last raise (LastTime - 300, held as a Single) means the clock passed
+    ' midnight, which also raises it.
+    If CurrentTime > LastTime Or CurrentTime < LastTime - 600 Then
       ' This raises the event at most once per 300 ms.
       RaiseEvent DoEventNow() : LastTime = CurrentTime + 300
     End If
