@@ -122,12 +122,14 @@ Public Class clsUnZip
         Try
             zipin = New ZipArchive(fs, ZipArchiveMode.Read)
         Catch ex As Exception
+            fs.Close()
             Throw ex
         End Try
 
-        ' Any non-empty password throws here, after the archive has already opened. So the
-        ' password constructor only works with "".
+        ' Any non-empty password throws here, after the archive has already opened, which is then
+        ' closed. So the password constructor only works with "".
         If mPassword <> "" Then
+            fs.Close()
             Throw New Exception("Encryption in zipfiles not supported")
         End If
 

@@ -113,7 +113,8 @@ Public Class FilesZipTests
         Assert.True(unz.UnPack({"one.txt", "three.txt"}, Path.Combine(Dir, "two")))
         Assert.Equal("changed", File.ReadAllText(Path.Combine(Dir, "two", "one.txt")))
         Assert.Equal("3", New clsUnzipToString().UnzipToString(zipName, "three.txt"))
-        ' A listed archive is not held open.
+        ' A listed archive is not held open, nor one refused for its password.
+        Assert.ThrowsAny(Of Exception)(Function() New clsUnZip(zipName, "pw"))
         Assert.True(New clsZipFile().Zip(zipName, MakeFile("four.txt", "4"), Dir))
     End Sub
 
@@ -148,6 +149,9 @@ Public Class FilesZipTests
         Assert.Equal("c", u.UnzipToString(zipName, "b/c.txt"))
         Assert.Equal({CByte(AscW("a"))}, u.UnzipToBytes(zipName, "a.txt"))
         Assert.Throws(Of FileNotFoundException)(Function() u.UnzipToBytes(zipName, "nope"))
+        ' An entry that is missing, or a password, leaves the archive closed for the writes below.
+        Assert.ThrowsAny(Of Exception)(Function() u.UnzipToString(zipName, "nope"))
+        Assert.ThrowsAny(Of Exception)(Function() New LibLorbeto.ValreVan.clsUnZip(zipName, "pw"))
         Dim vz As New LibLorbeto.ValreVan.clsZip(zipName)
         vz.AddEntries(Path.Combine(Dir, "w"), "txt", Path.Combine(Dir, "w"), False)
         Assert.True(vz.MakeZipFile)

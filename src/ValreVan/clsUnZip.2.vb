@@ -194,12 +194,14 @@ Public Class clsUnZip
         Try
             ZipF = New ZipArchive(strm, ZipArchiveMode.Read)
         Catch ex As Exception
+            strm.Close()
             Throw ex
         End Try
 
         ' Checked after the archive opens, so it throws before any entries are loaded.
         If mPassword <> "" Then
 
+            strm.Close()
             Throw New Exception("Encryption in zipfiles not supported")
 
         End If
@@ -212,6 +214,7 @@ Public Class clsUnZip
             mFileNames.Add(zfe.FullName)
 
         Next
+        strm.Close()
 
     End Sub
 
@@ -295,7 +298,8 @@ Public Class clsUnZip
 
                     cFile.MkMissingDir(cFile.PathOnly(DestinationName))
 
-                    zfe.ExtractToFile(DestinationName, True)
+                    ' A folder entry ("docs/") has no name and only needs its folder.
+                    If zfe.Name <> "" Then zfe.ExtractToFile(DestinationName, True)
                 Catch ex As Exception
                     Throw
                 End Try

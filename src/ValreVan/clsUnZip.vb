@@ -154,11 +154,13 @@ Namespace LibLorbeto.ValreVan
             Try
                 zipIn = New ZipArchive(fs, ZipArchiveMode.Read)
             Catch ex As Exception
+                fs.Close()
                 Throw ex
             End Try
             'see if we can open the file
             If mPassword <> "" Then
                 'can't deal with passwords yet so abort
+                fs.Close()
                 Throw New Exception("Encryption in zipfiles not supported")
             End If
             'list all the files

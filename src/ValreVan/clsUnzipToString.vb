@@ -29,6 +29,7 @@ Namespace LibLorbeto.ValreVan
                 Return strContents
             Catch ex As Exception
                 strContents = ""
+                fileStream.Close()
                 ' The error goes back up to the caller. No partial text is returned.
                 Throw ex
             End Try
