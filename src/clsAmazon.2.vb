@@ -19,7 +19,7 @@ Namespace LibLorbeto
                 SearchString = Replace(SearchString, "-", " ")
                 SearchString = Replace(SearchString, ",", " ")
                 SearchString = Replace(SearchString, ConstPublic.ascii_DblQuote, " ")
-                SearchString = Replace(SearchString, "by", " ")
+                SearchString = Replace(SearchString, " by ", " ")
                 ' One Replace pass only halves a run of spaces (four become two), so it repeats
                 ' until none are left.
                 Do While InStr(SearchString, "  ", CompatStd.CompareMethod.Text) > 0

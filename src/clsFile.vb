@@ -1360,8 +1360,8 @@ Public Class clsFile
         FileExistsRecursed = False
 
         Try
-            ' Keep full path only, delete filename if given
-            Dim strFolder As String = System.IO.Path.GetDirectoryName(Folder)
+            ' Keep full path only, delete filename if given; a folder is kept whole
+            Dim strFolder As String = If(System.IO.Directory.Exists(Folder), Folder, System.IO.Path.GetDirectoryName(Folder))
             If strFolder = "" Then
                 strFolder = "." & SEPCHAR()
             End If

@@ -31,12 +31,12 @@ Public Class clsFileType
 	End Sub
 	'Constructor 2
 	Public Sub New(ByVal sFilename As String, ByVal ReadContent As Boolean)
-		' With ReadContent False no details are read, and every property keeps its default.
+		' With ReadContent False only the details are read, and the content stays empty.
+		If ReadFileDetails(sFilename) = False Then
+			Finalize()
+			Return
+		End If
 		If ReadContent Then
-			If ReadFileDetails(sFilename) = False Then
-				Finalize()
-				Return
-			End If
 			If LoadContent() = False Then
 				Finalize()
 			End If

@@ -2,6 +2,7 @@ Imports System.IO.Compression
 Imports System.Xml.Linq
 Imports DocumentFormat.OpenXml.Packaging
 Imports DocumentFormat.OpenXml.Validation
+Imports W = DocumentFormat.OpenXml.Wordprocessing
 Imports LibLorbeto.DocX
 Imports LibLorbeto.Epub
 
@@ -14,14 +15,14 @@ Public Class BooksTests
         File.WriteAllBytes(Path.Combine(Dir, "Cover.JPG"), {255, 216, 255})
         Dim book As New clsCreateEpub
         book.AddPart("dawn", "Part One", "Dawn", "<p>First & light.</p><p><img src=""img/my pic.png?v=3"" alt=""pic""/></p>", False, "", False)
-        book.AddPart("dusk", "Part One", "Dusk", "<p class='chapter'>Evening</p><p>Night falls.</p>", False, "", False)
+        book.AddPart("dusk", "Part One", "Dusk", "<p class='chapter'>Evening &amp; Night</p><p>Night falls.</p>", False, "", False)
         Return book
     End Function
 
     <Fact>
     Public Sub MakeAnEpub()
         Dim epub = Path.Combine(Dir, "out", "book.epub")
-        Assert.True(MakeBook().Create(Path.Combine(Dir, "src"), epub, "p { margin: 0; }", "A Book", "en", "978-0-00", "Doe, Jane", "Jane Doe", Path.Combine(Dir, "Cover.JPG"), "A blurb & more", "Press", "2024-02-29", "one;two"))
+        Assert.True(MakeBook().Create(Path.Combine(Dir, "src"), epub, "p { margin: 0; }", "A Book & More", "en", "978-0-00", "Doe, Jane", "Jane Doe", Path.Combine(Dir, "Cover.JPG"), "A blurb & more", "Press", "2024-02-29", "one;two"))
         Using zip = ZipFile.OpenRead(epub)
             Dim first = zip.Entries(0)
             Assert.Equal("mimetype", first.FullName)
@@ -42,7 +43,7 @@ Public Class BooksTests
             Assert.Contains("cover.jpg", items.Values)
             Assert.Equal("A blurb &amp; more", opf.Descendants().First(Function(e) e.Name.LocalName = "description").Value.Replace("&", "&amp;").Replace("&amp;amp;", "&amp;"))
             Dim ncx = read("OEBPS/toc.ncx")
-            Assert.Equal({"Cover", "Dawn", "Evening"}, ncx.Descendants().Where(Function(e) e.Name.LocalName = "text" AndAlso e.Parent.Name.LocalName = "navLabel").Select(Function(e) e.Value).ToArray)
+            Assert.Equal({"Cover", "Dawn", "Evening & Night"}, ncx.Descendants().Where(Function(e) e.Name.LocalName = "text" AndAlso e.Parent.Name.LocalName = "navLabel").Select(Function(e) e.Value).ToArray)
             Dim chapter = read("OEBPS/dawn.xhtml")
             Assert.Equal("my pic.png", chapter.Descendants().First(Function(e) e.Name.LocalName = "img").Attribute("src").Value)
             Assert.Contains("First &amp; light.", New StreamReader(zip.GetEntry("OEBPS/dawn.xhtml").Open()).ReadToEnd)
@@ -61,7 +62,7 @@ Public Class BooksTests
     <Fact>
     Public Sub WriteAndReadADocx()
         Dim docx = Path.Combine(Dir, "out.docx")
-        Dim markup = "[c][b]Title[/b][/c]" & vbCrLf & "Plain [i]it[/i] [u]b[/u] [s]x[/s]" & vbCrLf & "[pb]The lamp was lit." & vbCrLf & "[style=chh]Heading"
+        Dim markup = "[c][b]Title[/b][/c]" & vbCrLf & "Plain [i]it[/i] [u]b[/u] [s]x[/s]" & vbCrLf & "[pb]The lamp was lit." & vbCrLf & "[style=chh]Heading" & vbCrLf & "Last [b]words"
         Assert.True(New clsWriteDocX().WriteMarkup(markup, docx, "Liberation Serif", 11))
         Using doc = WordprocessingDocument.Open(docx, False)
             Assert.Empty(New OpenXmlValidator().Validate(doc))
@@ -75,6 +76,14 @@ Public Class BooksTests
         Assert.Contains("[c][b]Title[/b][/c]", back)
         Assert.Contains("Plain [i]it[/i] [u]b[/u] [s]x[/s]", back)
         Assert.Contains("Heading", back)
+        Assert.Contains("Last [b]words[/b]", back)
+        ' Runs inside a hyperlink are read, and a run's formatting covers each of its texts.
+        Dim linked = Path.Combine(Dir, "link.docx")
+        Using doc = WordprocessingDocument.Create(linked, DocumentFormat.OpenXml.WordprocessingDocumentType.Document)
+            doc.AddMainDocumentPart().Document = New W.Document(New W.Body(New W.Paragraph(New W.Hyperlink(New W.Run(New W.Text("site"))),
+                New W.Run(New W.RunProperties(New W.Bold), New W.Text("a"), New W.Break, New W.Text("b")))))
+        End Using
+        Assert.Contains("site[b]a[/b][b]b[/b]", New clsReadDocX().ReadFileToMarkup(linked))
     End Sub
 
     <Fact>

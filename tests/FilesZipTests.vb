@@ -52,6 +52,7 @@ Public Class FilesZipTests
         Assert.Equal(0, found.Count)
         Dim folders As New clsCollection(Of String)
         Assert.True(F.FillFolders(Dir, folders))
+        Assert.False(F.FileExistsRecursed(Path.Combine(Dir, "sub"), "a.txt"))
         Assert.Equal({"sub" & Path.DirectorySeparatorChar}, folders.ToArray)
         Assert.True(F.FillFoldersRecursed(Dir, "sub", folders))
         Assert.Equal({"deeper" & Path.DirectorySeparatorChar}, folders.ToArray)
@@ -91,6 +92,7 @@ Public Class FilesZipTests
         Assert.Equal("imp_2.csv", snap.strFilenameOnly)
         Assert.Equal(1, snap.lFileSize)
         Assert.Equal({CByte(AscW("2"))}, snap.strContent)
+        Assert.Equal("imp_2.csv", New clsFileType(Path.Combine(Dir, "imp_2.csv"), False).strFilenameOnly)
     End Sub
 
     <Fact>

@@ -32,9 +32,9 @@ Public Class clsReadDocX
                     sb.AppendLine("")
                     ProcessAlignment(para, OpenTag, CloseTag)
                     sb.Append(OpenTag)
-                    ' Elements returns direct children only, so runs wrapped in other elements
-                    ' inside the paragraph are not read.
-                    For Each Run As Run In para.Elements(Of Run)()
+                    ' Runs wrapped in other elements, such as a hyperlink, are read too; runs of a
+                    ' paragraph nested inside this one are left to that paragraph.
+                    For Each Run As Run In para.Descendants(Of Run)().Where(Function(r) r.Ancestors(Of Paragraph)().First() Is para)
                         Dim Text As String = Convert(Run)
                         sb.Append(Text)
                     Next
@@ -91,8 +91,8 @@ Public Class clsReadDocX
     End Sub
 
     ''' <summary>
-    ''' Walks the run's children in order. Properties set flags, and the next Text is wrapped by
-    ''' them. Highlight goes innermost, then bold, italic, underline, and strike outermost. Bold
+    ''' Walks the run's children in order. Properties set flags, and every Text of the run is wrapped
+    ''' by them. Highlight goes innermost, then bold, italic, underline, and strike outermost. Bold
     ''' italic "x" becomes "[i][b]x[/b][/i]".
     ''' </summary>
     Private Function Convert(Run As Run) As String
@@ -211,45 +211,28 @@ Public Class clsReadDocX
 
                 If bHighLight Then
                     strText = OHighLight & strText & CHighLight
-                    bHighLight = False
                 End If
 
                 If bBold Then
                     strText = OName & strText & CName
-                    bBold = False
                 End If
 
                 If bItalic Then
                     strText = OItalic & strText & CItalic
-                    bItalic = False
                 End If
 
                 If bUnderLine Then
                     strText = OUnderline & strText & CUnderline
-                    bUnderLine = False
                 End If
 
                 If bStrike Then
                     strText = OStrike & strText & CStrike
-                    bStrike = False
                 End If
 
                 If strText.Length > 0 Then sb.Append(strText)
 
-                ' Flags are cleared after each Text, so properties affect only the first Text that
-                ' follows them. The bold, italic and strike tag strings are also emptied, while
-                ' the underline and highlight strings are kept.
-                OName = ""
-                CName = ""
-                OItalic = ""
-                CItalic = ""
-                OStrike = ""
-                CStrike = ""
+                ' The flags stay set, because the run's properties apply to each of its Texts.
                 strText = ""
-                bBold = False
-                bUnderLine = False
-                bItalic = False
-                bStrike = False
             ElseIf TypeOf ChildRun Is Break Then
                 If CType(ChildRun, Break).Type IsNot Nothing AndAlso CType(ChildRun, Break).Type.Equals(BreakValues.Page) Then
                 End If

@@ -171,9 +171,8 @@ Public Class clsWriteDocX
 							Continue Do
 					End Select
 				Loop While X < Markup.Length
-				' Remaining text goes into a fresh run with only the base font and size.
+				' Remaining text goes into the current run, with the formatting still in force.
 				If SBText.Length > 0 Then
-					DocR = NewRun(DocP, RPr)
 					AddText(DocR, SBText.ToString)
 				End If
 			End Using

@@ -265,8 +265,8 @@ Public Class clsCreateEpub
             Dim tmpTOCFile As String
             tmpTOCFile = My.Resources.epub_ncx_file
             tmpTOCFile = tmpTOCFile.Replace("@IsbnOrID@", ISBN_or_ID)
-            tmpTOCFile = tmpTOCFile.Replace("@title@", Booktitle)
-            tmpTOCFile = tmpTOCFile.Replace("@authorrev@", AuthorSurnameFirst)
+            tmpTOCFile = tmpTOCFile.Replace("@title@", Web.HttpUtility.HtmlEncode(Booktitle))
+            tmpTOCFile = tmpTOCFile.Replace("@authorrev@", Web.HttpUtility.HtmlEncode(AuthorSurnameFirst))
             tmpTOCFile = tmpTOCFile.Replace("@depth@", 1)
             tmpTOCFile = tmpTOCFile.Replace("@navpoints@", ChpNavpoints.ToString)
             AddStringToZip(EpubFile, "OEBPS/toc.ncx", tmpTOCFile.ToString, False)
@@ -274,11 +274,11 @@ Public Class clsCreateEpub
             '... Base package file
             Dim PackageFile As String
             PackageFile = My.Resources.epub_opf_template
-            PackageFile = PackageFile.Replace("@title@", Booktitle)
+            PackageFile = PackageFile.Replace("@title@", Web.HttpUtility.HtmlEncode(Booktitle))
             PackageFile = PackageFile.Replace("@langcode@", LanguageCode)
             PackageFile = PackageFile.Replace("@ISBN@", ISBN_or_ID)
-            PackageFile = PackageFile.Replace("@AuthorRev@", AuthorSurnameFirst)
-            PackageFile = PackageFile.Replace("@Author@", Author)
+            PackageFile = PackageFile.Replace("@AuthorRev@", Web.HttpUtility.HtmlEncode(AuthorSurnameFirst))
+            PackageFile = PackageFile.Replace("@Author@", Web.HttpUtility.HtmlEncode(Author))
             PackageFile = PackageFile.Replace("@chapters@", ChpTOC.ToString())
             PackageFile = PackageFile.Replace("@stylesheet@", My.Resources.epub_stylesheet_line.Replace("@", "css/style.css"))
             PackageFile = PackageFile.Replace("@images@", ChaptersLinesForTOC.ToString)
@@ -292,7 +292,8 @@ Public Class clsCreateEpub
             '... CSS knot
             '... IMAGES!!!!!
             For Each ImgFile As String In colImagelist
-                AddFileToZip(EpubFile, "OEBPS/" & Web.HttpUtility.UrlEncode(ImgFile), System.IO.Path.Combine(SourceFolder, ImgFile))
+                ' The entry has the same name as the manifest's href and the chapters' src.
+                AddFileToZip(EpubFile, "OEBPS/" & ImgFile, System.IO.Path.Combine(SourceFolder, ImgFile))
             Next
 
             '... CSS knot FINISHED
@@ -417,7 +418,7 @@ Public Class clsCreateEpub
                 If firstQuotationMark <= 0 Then Exit Do
 
                 ImgFile = LineSrc.Substring(0, firstQuotationMark)
-                If ImgFile.Contains(".jpg") = True Or ImgFile.Contains(".png") = True Then
+                If ImgFile.ToLower.Contains(".jpg") = True Or ImgFile.ToLower.Contains(".png") = True Then
 
                     ImgFile = CompatStd.Replace(ImgFile, "src=", "")
                     ImgFile = cText.StripSingleQuotes(ImgFile)
@@ -463,7 +464,7 @@ Public Class clsEpubChapter
     End Function
 
     Public Function EncodedChapterTitle() As String
-        Return Web.HttpUtility.HtmlEncode(RawTitle)
+        Return Web.HttpUtility.HtmlEncode(cHTML.HTMLConstToCharF(RawTitle))
     End Function
 
     Public Function EncodedSectionTitle() As String

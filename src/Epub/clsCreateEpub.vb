@@ -334,11 +334,10 @@ Public Class clsCreateEpub
                 ' Write the ncx file
                 Dim ContentFile As String = My.Resources.epub_ncx_file
                 ContentFile = ContentFile.Replace("@IsbnOrID@", ISBN_or_ID)
-                ' The title, author names, language code and ID are inserted as given, so they
-                ' must already be valid XML text; only the blurb, publisher, date and tags are
-                ' encoded here.
-                ContentFile = ContentFile.Replace("@title@", Booktitle)
-                ContentFile = ContentFile.Replace("@authorrev@", AuthorSurnameFirst)
+                ' The language code and ID are inserted as given, so they must already be valid XML
+                ' text; the title, author names, blurb, publisher, date and tags are encoded.
+                ContentFile = ContentFile.Replace("@title@", HttpUtility.HtmlEncode(Booktitle))
+                ContentFile = ContentFile.Replace("@authorrev@", HttpUtility.HtmlEncode(AuthorSurnameFirst))
                 ContentFile = ContentFile.Replace("@depth@", 1)
                 ContentFile = ContentFile.Replace("@navpoints@", ncx_toc_item.ToString)
                 AddStringToZip(ziploader, "OEBPS/toc.ncx", ContentFile.ToString, False)
@@ -346,11 +345,11 @@ Public Class clsCreateEpub
 
                 ' Write the opf file
                 Dim opffile As String = My.Resources.epub_opf_template
-                opffile = opffile.Replace("@title@", Booktitle)
+                opffile = opffile.Replace("@title@", HttpUtility.HtmlEncode(Booktitle))
                 opffile = opffile.Replace("@langcode@", LanguageCode)
                 opffile = opffile.Replace("@ISBN@", ISBN_or_ID)
-                opffile = opffile.Replace("@AuthorRev@", AuthorSurnameFirst)
-                opffile = opffile.Replace("@Author@", Author)
+                opffile = opffile.Replace("@AuthorRev@", HttpUtility.HtmlEncode(AuthorSurnameFirst))
+                opffile = opffile.Replace("@Author@", HttpUtility.HtmlEncode(Author))
                 opffile = opffile.Replace("@chapters@", toc_content_lines.ToString)
                 opffile = opffile.Replace("@stylesheet@", My.Resources.epub_stylesheet_line.Replace("@", "css/style.css"))
                 opffile = opffile.Replace("@images@", opf_manifest_images.ToString)
@@ -488,8 +487,8 @@ Public Class clsCreateEpub
         ' Finally if there are quotes remain, get them all out.
         tempResult = cText.TrimQuotes(tempResult)
 
-        ' Return the resulting value
-        Return tempResult
+        ' Return the resulting value, as plain text: the titles are encoded when they are written.
+        Return HttpUtility.HtmlDecode(tempResult)
     End Function
 
     ''' <summary>
