@@ -51,6 +51,13 @@ Public Module modMarkWords
             ' Insert the MarkWithColour's index into the start code
             Mark = Compat.CompatStd.Replace(Mark, "X", Index)
 
+            ' Words in the header groups (font and colour tables, style sheet, information) are not
+            ' text; they end where the last of those groups closes.
+            Dim HeaderEnd As Integer = 0
+            For Each HeaderGroup As Match In Regex.Matches(RTF, "\{\\(fonttbl|colortbl|stylesheet|info)(?>[^{}]+|\{(?<d>)|\}(?<-d>))*(?(d)(?!))\}")
+                HeaderEnd = Math.Max(HeaderEnd, HeaderGroup.Index + HeaderGroup.Length)
+            Next
+
             ' Each word is matched case-sensitively and only as a whole word, so roots inside
             ' longer words stay unmarked. With colour index 3 a hit becomes "\cf3 word\cf0 "; the
             ' trailing spaces end the control words.
@@ -78,7 +85,7 @@ Public Module modMarkWords
                     RegMatch = RegMatches(i)
 
                     ' Is this match an exact match?
-                    If RegMatch.Value = sWord Then
+                    If RegMatch.Value = sWord AndAlso RegMatch.Index >= HeaderEnd Then
 
                         ' Perform the replace at this particular match
                         RTF = RegEx.Replace(RTF, Replace, 1, RegMatch.Index)

@@ -78,8 +78,9 @@ Public Module modMarkupRoutines
         For intHighlight As Integer = 1 To MaxHighlightCount
             Dim strOpen As String = "[h" & intHighlight & "]"
             Dim strClose As String = "[/h" & intHighlight & "]"
-            ' Both this check and the Replace below ignore case, so [H1] is converted too.
-            If strMarkup.IndexOf(strOpen, IgnoreCase) >= 0 Then
+            ' Both this check and the Replace below ignore case, so [H1] is converted too. A tag with
+            ' no colour in HighlightColors is left as it is.
+            If strMarkup.IndexOf(strOpen, IgnoreCase) >= 0 AndAlso intHighlight <= HighlightColors.Length Then
                 Dim HighlightColour As Color = HighlightColors(intHighlight - 1)
                 ' The colour must be in the table before its index is read. The index comes from
                 ' the table, so with one colour already there, yellow becomes \highlight2. With no
@@ -222,13 +223,14 @@ Public Module modMarkupRoutines
                 strBodyContent = strHTML
             End If
 
-            ' Replace carriage return/line feed characters
+            ' Replace carriage return/line feed characters: in running text a line break is a space,
+            ' and between two tags it is dropped.
+            strBodyContent = Regex.Replace(strBodyContent, "(?<=[^>\r\n])[\r\n]+|[\r\n]+(?=[^<\r\n])", " ")
             strBodyContent = Replace(strBodyContent, vbCr, "")
             strBodyContent = Replace(strBodyContent, vbLf, "")
 
-            ' Entities are decoded before tags are handled, so a tag written with entities in the
-            ' text is treated as a real tag from here on.
-            Dim strDecoded As String = System.Web.HttpUtility.HtmlDecode(strBodyContent)
+            ' Entities are decoded once the tags are stripped, so an escaped "<" in the text stays text.
+            Dim strDecoded As String = strBodyContent
 
             Dim aryHTML() As String = Regex.Split(strDecoded, "(?=</p\s*>)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim tmpHTML As String
@@ -256,6 +258,7 @@ Public Module modMarkupRoutines
             strDecoded = Regex.Replace(strDecoded, "</div\s*>", vbCrLf, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             strDecoded = Regex.Replace(strDecoded, "</li\s*>", vbCrLf, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             strDecoded = cHTML.StripHTMLF(strDecoded)
+            strDecoded = System.Web.HttpUtility.HtmlDecode(strDecoded)
             strDecoded = cText.EatJunkFromBothEnds(strDecoded)
             'replace excessive carriage returns
             While strDecoded.Contains(vbCrLf & vbCrLf)

@@ -20,6 +20,11 @@ Public Class RTFTests
         Assert.Equal(expected, modStripRTFNew.StripRichTextFormatNew(WordProcessorRtf, True))
         ' Mac Roman (charset 77) decodes through code page 10000.
         Assert.Equal("é", cRTF.RtfToPlainText("{\rtf1{\fonttbl{\f0\fcharset77 Mac;}}\f0 \'8e}", False))
+        ' A Shift-JIS half-width katakana is one byte, and \u gives a Unicode character in that font too.
+        Assert.Equal(ChrW(&HFF71) & ChrW(&H3042) & ChrW(&H3042), cRTF.RtfToPlainText("{\rtf1{\fonttbl{\f0\fcharset128 Gothic;}}\f0 \'b1\'82\'a0\u12354?}", False))
+        ' Paragraphs and formatting in an ignored group such as a header write nothing.
+        Assert.Equal("AB", cRTF.RtfToPlainText("{\rtf1 A{\header \qc\b Head\par}B}", True))
+        Assert.Equal("a" & ChrW(160) & "b-c" & Environment.NewLine & "d" & Environment.NewLine, New RtfToMarkup().Convert("{\rtf1 a\~b\_c\" & vbLf & "d}"))
     End Sub
 
     <Fact>
@@ -44,6 +49,7 @@ Public Class RTFTests
         Dim words As New clsCollection(Of String)
         words.Add("par")
         words.Add("cat")
+        words.Add("Arial")
         Dim marked = modMarkWords.MarkWords(cRTF, rtf, words, Color.Red)
         Assert.Equal("{\rtf1{\fonttbl{\f0 Arial;}}{\colortbl;\red0\green0\blue0;\red255\green0\blue0;}\pard a \cf2 cat\cf0  \cf2 par\cf0 \par}", marked)
         Assert.Equal(2, modColourTable.ColoursInRTF(cRTF, marked))
@@ -59,6 +65,7 @@ Public Class RTFTests
         Assert.Equal("bold  text", mh.CleanToPlainText("[b]bold[/b] /* note */ text"))
         Assert.Equal("x", mh.StripMarkupFormatting("[b]x[/b][h2]"))
         Assert.Equal("[c]Hi [b]there[/b][/c]" & vbCrLf & "Next & more", modMarkupRoutines.HTMLToMarkupNew("<html><body><p style=""text-align:center"">Hi <b>there</b></p><p>Next &amp; more</p></body></html>"))
+        Assert.Equal("1 < 2 and" & vbCrLf & "3 > 2", modMarkupRoutines.HTMLToMarkupNew("<p>1 &lt; 2" & vbCrLf & "and</p>" & vbCrLf & "<p>3 &gt; 2</p>"))
         Dim h As New LibLorbeto.clsHTML
         Assert.Equal("<p>x</p>", h.ExtractHTMLBody("<html><head><title>t</title></head><body><p>x</p></body></html>"))
         Assert.Equal("a & bc", h.HTMLToPlainTextF("<p>a &amp; b</p><br>c"))

@@ -448,6 +448,16 @@ Namespace LibLorbeto.VALRIRA
                     Case "'"c
                         ParseHexCharacter()
                         Return
+                    ' Control symbols: a non-breaking space, a non-breaking hyphen, and an escaped
+                    ' line break, which is a paragraph break as \par.
+                    Case "~"c, "_"c
+                        If Not _skipDestination Then AppendText(If(current = "~"c, ChrW(160).ToString(), "-"))
+                        _position += 1
+                        Return
+                    Case ControlChars.Lf, ControlChars.Cr
+                        ProcessControlWord("par", 0, False)
+                        _position += 1
+                        Return
                     Case Else
                         Dim word As String = ReadControlWord()
 

@@ -297,17 +297,9 @@ Public Module modStripRTF
                         If unicodeChar < 0 Then
                             unicodeChar += 65536
                         End If
-                        If DoubleByte Then
-                            ExtractUnicode(DoubleByteStack, EncodingID, unicodeChar, Output)
-                        Else
-                            Try
-                                ' Values in the surrogate range D800-DFFF make this throw, which
-                                ' aborts the whole conversion.
-                                Output.Append(Char.ConvertFromUtf32(unicodeChar))
-                            Catch ex As Exception
-                                Throw
-                            End Try
-                        End If
+                        ' A Unicode value, in a double-byte font as well: one UTF-16 unit, and
+                        ' the two halves of a surrogate pair join in Output.
+                        Output.Append(ChrW(unicodeChar))
                         charsLeftToSkip = numberOfCharactersToSkip
                     Else
                         If (Unkn) Then
@@ -381,7 +373,8 @@ Public Module modStripRTF
     End Function
 
     ''' <summary>
-    ''' Pairs double-byte values. A value above 128 with nothing pending is held as a lead byte, and
+    ''' Pairs double-byte values. A value above 128 with nothing pending (other than a Shift-JIS
+    ''' half-width katakana) is held as a lead byte, and
     ''' the next value is decoded together with it. A value of 128 or less with nothing pending
     ''' decodes alone. Example: \'82 is held, then \'a0 decodes bytes 82 A0 as one character.
     ''' Conversion failures are swallowed and drop the character. A held value above 255 makes CByte
@@ -404,8 +397,9 @@ Public Module modStripRTF
                     SB.Append(CharText)
                 Catch ex As Exception
                 End Try
-            ElseIf Intval <= 128 Then
-                'This handles any outliers where the value is one byte in a double-byte string:
+            ElseIf Intval <= 128 OrElse (CurrentCharset = 128 AndAlso Intval >= &HA1 AndAlso Intval <= &HDF) Then
+                'This handles any outliers where the value is one byte in a double-byte string,
+                'Shift-JIS (charset 128) half-width katakana among them:
                 rtfBytes = {CByte(Intval)}
                 Try
                     StringBytes = Encoding.Convert(ISO, UTF, rtfBytes)

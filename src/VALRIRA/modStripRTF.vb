@@ -454,13 +454,13 @@ Friend Module modStripRTF
 
                     ElseIf colSpecialChar.Contains(tagName) Then
 
-                        ' Replace this tag with a unicode character
-                        sb.Append(colSpecialChar.ByKey(tagName))
+                        ' Replace this tag with a unicode character, unless its group is ignored
+                        If Not ignoreBlock Then sb.Append(colSpecialChar.ByKey(tagName))
 
                         ' Close any pending alignment at the end of a paragraph
-                        If tagName = "par" Then ClosePendingAlignment(sb, CurrentAlignment)
+                        If tagName = "par" AndAlso Not ignoreBlock Then ClosePendingAlignment(sb, CurrentAlignment)
 
-                    ElseIf ConvertFormatting AndAlso colFormatting.Contains(tagName) Then
+                    ElseIf ConvertFormatting AndAlso colFormatting.Contains(tagName) AndAlso Not ignoreBlock Then
 
                         ' Convert the formatting tag to markup
                         Select Case tagName.ToLower
@@ -516,15 +516,9 @@ Friend Module modStripRTF
                                 ' If its negative, then add 65536
                                 If lngValue < 0 Then lngValue += 65536
 
-                                ' Double byte characters go through the doublebyte stack
-                                If unicodeDBC Then
-                                    ' In double-byte mode the value is treated as a single byte,
-                                    ' and ExtractUnicode drops values above 255.
-                                    ExtractUnicode(DoubleByteStack, CheckPage, lngValue, sb)
-                                Else
-                                    ' One UTF-16 unit; the two halves of a surrogate pair join in sb.
-                                    sb.Append(ChrW(lngValue))
-                                End If
+                                ' A Unicode value, in a double-byte font as well: one UTF-16
+                                ' unit, and the two halves of a surrogate pair join in sb.
+                                If Not ignoreBlock Then sb.Append(ChrW(lngValue))
 
                                 ' Skip the fallback characters that follow
                                 unicodeSkipCount = unicodeCharCount
@@ -716,7 +710,8 @@ Friend Module modStripRTF
         Try
 
             ' With a lead byte pending, this value becomes its trail byte whatever it is.
-            ' Otherwise values up to 128 are decoded alone and larger ones wait as lead bytes.
+            ' Otherwise values up to 128, and Shift-JIS (charset 128) half-width katakana A1 to DF,
+            ' are decoded alone, and larger ones wait as lead bytes.
             If DBStack.Count > 0 Then
 
                 ' We have an upper byte to convert...
@@ -740,7 +735,7 @@ Friend Module modStripRTF
                 ' Only have one bit of data - if ANSII it will be pushed to the stack
                 ' to be picked up by the next unicode character, anything else gets passed as is
 
-                If Intval <= 128 Then
+                If Intval <= 128 OrElse (CurrentCharset = 128 AndAlso Intval >= &HA1 AndAlso Intval <= &HDF) Then
 
                     ' Value is ANSII
                     boxedBytes = {CByte(Intval)}

@@ -31,7 +31,7 @@ Public Module modColours
 
     Public DarkGreenInk As Color = System.Drawing.Color.FromArgb(red:=0, green:=128, blue:=0)
     Public PaleGreenInk As System.Drawing.Color = System.Drawing.Color.FromArgb(red:=128, green:=255, blue:=128)
-    Public Grey100 As System.Drawing.Color = System.Drawing.Color.FromArgb(red:=240, green:=0, blue:=0)
+    Public Grey100 As System.Drawing.Color = System.Drawing.Color.FromArgb(red:=0, green:=0, blue:=0)
     Public Grey95 As System.Drawing.Color = System.Drawing.Color.FromArgb(red:=8, green:=8, blue:=8)
     Public Grey90 As System.Drawing.Color = System.Drawing.Color.FromArgb(red:=24, green:=24, blue:=24)
     Public Grey85 As System.Drawing.Color = System.Drawing.Color.FromArgb(red:=37, green:=37, blue:=37)
