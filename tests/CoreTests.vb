@@ -139,5 +139,10 @@ Public Class CoreTests
         Assert.Equal("lo", CompatStd.Mid("hello", 4, 10))
         Assert.Equal({"a", "b"}, CompatStd.Split("a,,b,", ",", True, RemoveBlankEntries:=True))
         Assert.Equal({"a", "b"}, CompatStd.Split("aXbx", "x", False, True))
+        ' A count limits the parts, the separator is the whole text, and the case rule holds.
+        Assert.Equal({"a", "bXYc"}, CompatStd.Split("aXYbXYc", "XY", 2))
+        Assert.Equal({"a", "bxc"}, CompatStd.Split("aXbxc", "x", 2, False))
+        Assert.Equal({"aXb", "cxd"}, CompatStd.Split("aXbxcxd", "x", 2, True))
+        Assert.Equal("Hello World", CompatStd.StrConv("hello wORLD", CompatStd.VbStrConv.ProperCase))
     End Sub
 End Class

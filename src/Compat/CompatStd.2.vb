@@ -28,16 +28,17 @@ Public Module CompatStd
 
     ''' Splits a String into a String array
     Public Function Split(String1 As String, String2 As String, Count As Integer, CaseSensitive As Boolean) As String()
+        ' Count is the most parts given back, in both branches.
         If CaseSensitive Then
-            Return SplitSJ(String1, String2, CaseSensitive, False)
+            Return String1.Split(New String() {String2}, Count, StringSplitOptions.None)
         Else
-            Return String1.Split(New Char() {CChar(String2)}, Count)
+            Return New Regex(Regex.Escape(String2), RegexOptions.IgnoreCase).Split(String1, Count)
         End If
     End Function
 
     ''' Splits a String into a String array
     Public Function Split(String1 As String, String2 As String, Count As Integer) As String()
-        Return String1.Split(New Char() {CChar(String2)}, Count)
+        Return String1.Split(New String() {String2}, Count, StringSplitOptions.None)
     End Function
 
     ''' Splits a String into a String array
@@ -51,7 +52,8 @@ Public Module CompatStd
         Dim CompareType As CompatStd.CompareMethod = CompatStd.CompareMethod.Text
         If CaseSensitive Then CompareType = CompatStd.CompareMethod.Binary
 
-        If Sep.Length = 1 Then
+        ' The one-character shortcut is taken only where it gives what the full path gives.
+        If Sep.Length = 1 AndAlso Not RemoveBlankEntries AndAlso (CaseSensitive OrElse Sep.ToUpper = Sep.ToLower) Then
             SplitSJ = strData.Split(CChar(Sep))
             Exit Function
         End If
@@ -77,9 +79,8 @@ Public Module CompatStd
                 End If
             Loop Until loc = 0
 
-            If Not strData.EndsWith(Sep) Then
-                Locations.Add(strData.Length - 1)
-            End If
+            ' The text after the last separator, even an empty one, is the last part.
+            Locations.Add(strData.Length - 1)
 
             Dim intSep As Integer = Locations.Count
 
@@ -105,7 +106,7 @@ Public Module CompatStd
 
                 If i < next_sep Then
                     NewData = If(strData.Substring(last_loc, IntVal), "")
-                ElseIf last_loc < strData.Length And last_loc > 0 Then
+                Else
                     NewData = If(strData.Substring(last_loc), "")
                 End If
 
@@ -140,26 +141,14 @@ Public Module CompatStd
 
     ''' The function receives an array of strings and combines them into a single string
     Public Function Join(Array() As String, Sep As String) As String
-        Dim Result As New StringBuilder
-
-        For Each Str As String In Array
-            Result.Append(Str & Sep)
-        Next
-
-        Return Result.ToString
+        ' The separator goes only between the elements.
+        Return String.Join(Sep, Array)
     End Function
 
     ''' OmitBlanks -> Blank elements are omitted from the returned string.
     Public Function Join(Array() As String, Sep As String, OmitBlanks As Boolean) As String
-        Dim Result As New StringBuilder
-
-        For Each Str As String In Array
-            If OmitBlanks = False Or Not Str = "" Then
-                Result.Append(Str & Sep)
-            End If
-        Next
-
-        Return Result.ToString
+        ' The separator goes only between the elements that are kept.
+        Return String.Join(Sep, Array.Where(Function(Str) OmitBlanks = False Or Not Str = ""))
     End Function
 
 
@@ -201,7 +190,8 @@ Public Module CompatStd
             If Length < 0 Then
                 Return String1.Substring(Index - 1)
             End If
-            Return String1.Substring(Index - 1, Length)
+            ' No more than the rest of the text is taken.
+            Return String1.Substring(Index - 1, Math.Min(Length, String1.Length - Index + 1))
         Else
             Return ""
         End If
@@ -286,8 +276,8 @@ Public Module CompatStd
                 End If
                 Return Convert.ToDouble(strOut)
             Catch exp2 As Exception
-                'There is nothing more to do
-                Throw exp2
+                'There is nothing more to do: text with no number in front gives 0
+                Return 0
             End Try
         End Try
     End Function

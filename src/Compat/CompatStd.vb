@@ -19,13 +19,14 @@ Namespace LibLorbeto.Compat
             Return SplitSJ(String1, String2, CaseSensitive, False)
         End Function
         Public Function [Split](ByVal String1 As String, ByVal String2 As String, Count As Integer, ByVal CaseSensitive As Boolean) As String()
+            ' Count is the most parts given back, in both branches.
             If CaseSensitive Then
-                Return SplitSJ(String1, String2, CaseSensitive, False)
+                Return String1.Split(New String() {String2}, CType(Count, Int32), StringSplitOptions.None)
             End If
-            Return String1.Split(New Char() {CType(String2, Char)}, CType(Count, Int32))
+            Return New Regex(Regex.Escape(String2), RegexOptions.IgnoreCase).Split(String1, CType(Count, Int32))
         End Function
         Public Function [Split](ByVal String1 As String, ByVal String2 As String, Count As Integer) As String()
-            Return String1.Split(New Char() {CType(String2, Char)}, CType(Count, Int32))
+            Return String1.Split(New String() {String2}, CType(Count, Int32), StringSplitOptions.None)
         End Function
         Public Function [Split](ByVal StringToSplit As String, ByVal Separators As String) As String()
             Return StringToSplit.Split(New String() {Separators}, StringSplitOptions.None)
@@ -316,7 +317,14 @@ Namespace LibLorbeto.Compat
                 mySrc = System.Text.Encoding.Unicode
                 mySrcByt = mySrc.GetBytes(str)
                 myDstByt = System.Text.Encoding.Convert(mySrc, myEnc, mySrcByt)
-                Return myEnc.GetString(myDstByt)
+                str = myEnc.GetString(myDstByt)
+                ' Then the case conversion asked for; ProperCase holds both the Uppercase and the
+                ' Lowercase bits.
+                Dim myCase As Globalization.TextInfo = Globalization.CultureInfo.CurrentCulture.TextInfo
+                If (Conversion And VbStrConv.ProperCase) = VbStrConv.ProperCase Then Return myCase.ToTitleCase(myCase.ToLower(str))
+                If (Conversion And VbStrConv.Uppercase) = VbStrConv.Uppercase Then Return myCase.ToUpper(str)
+                If (Conversion And VbStrConv.Lowercase) = VbStrConv.Lowercase Then Return myCase.ToLower(str)
+                Return str
             Catch ex As Exception
                 cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod)
                 Return str
