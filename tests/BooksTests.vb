@@ -62,7 +62,7 @@ Public Class BooksTests
     <Fact>
     Public Sub WriteAndReadADocx()
         Dim docx = Path.Combine(Dir, "out.docx")
-        Dim markup = "[c][b]Title[/b][/c]" & vbCrLf & "Plain [i]it[/i] [u]b[/u] [s]x[/s]" & vbCrLf & "[pb]The lamp was lit." & vbCrLf & "[style=chh]Heading" & vbCrLf & "Last [b]words"
+        Dim markup = "[c][b]Title[/b][/c]" & vbCrLf & "Plain [i]it[/i] [u]b[/u] [s]x[/s]" & vbCrLf & "[pb]The [h1]lamp[/h1] was lit." & vbCrLf & "[style=chh]Heading" & vbCrLf & "Last [b]words"
         Assert.True(New clsWriteDocX().WriteMarkup(markup, docx, "Liberation Serif", 11))
         Using doc = WordprocessingDocument.Open(docx, False)
             Assert.Empty(New OpenXmlValidator().Validate(doc))
