@@ -1,4 +1,4 @@
-Imports LibLorbeto.GARVINIX
+Imports LibLorbeto.Database
 Imports LibLorbeto.XMLClasses
 
 ' The record type a caller keeps in the SQLite store, built on the library's clsBase.

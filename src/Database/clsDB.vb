@@ -2,7 +2,7 @@ Imports LibLorbeto.Globals.modGlobals
 Imports LibLorbeto.XMLClasses
 Imports SQLite
 
-Namespace LibLorbeto.GARVINIX
+Namespace LibLorbeto.Database
 ''' <summary>
 ''' handles a sqlite database.
 ''' </summary>
