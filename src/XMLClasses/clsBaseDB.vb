@@ -77,8 +77,7 @@ Public Class clsBaseDB(Of t As {clsBaseExtendedIFace, New})
     Public Function CreateFromXML(XMLData As String, RecordName As String) As Boolean
 
         Me.Clear()
-        Dim Res As Boolean = UpdateFromXML(XMLData, RecordName)
-        Return Res
+        Return UpdateFromXML(XMLData, RecordName)
 
     End Function
 

@@ -84,8 +84,7 @@ Public Class clsBaseKeyDB(Of t As {IBaseKey, New})
     Public Function CreateFromXML(XMLData As String, RecordName As String) As Boolean
 
         Me.Clear()
-        Dim Res As Boolean = UpdateFromXML(XMLData, RecordName)
-        Return Res
+        Return UpdateFromXML(XMLData, RecordName)
 
     End Function
 
@@ -93,8 +92,7 @@ Public Class clsBaseKeyDB(Of t As {IBaseKey, New})
     Public Function CreateFromXML(XMLData As String, RecordName As String, LimitToEnclosingTags As Boolean) As Boolean
 
         Clear()
-        Dim Res As Boolean = UpdateFromXML(XMLData, RecordName, LimitToEnclosingTags)
-        Return Res
+        Return UpdateFromXML(XMLData, RecordName, LimitToEnclosingTags)
 
     End Function
 
