@@ -1,5 +1,5 @@
 Imports System.Collections.ObjectModel
-Imports LibLorbeto.TaldeFen
+Imports LibLorbeto.Mail
 
 ' The SMTP and FTP servers run on 127.0.0.1, started by .ci/run (see the README), which passes their
 ' ports and folders in LIBLORBETO_* variables.

@@ -1,6 +1,6 @@
 Imports System.Net.Mail
 
-Namespace LibLorbeto.TaldeFen
+Namespace LibLorbeto.Mail
 	Public Class clsSendMailDotNet
 
 		''' <summary>

@@ -1,6 +1,6 @@
 Imports LibLorbeto.Globals
 
-Namespace LibLorbeto.TaldeFen
+Namespace LibLorbeto.Mail
     ''' <summary>
     ''' Holds one mail account. It links to its incoming and outgoing servers by ID only, and looks
     ''' them up in the shared server lists on each access.

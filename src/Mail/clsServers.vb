@@ -2,7 +2,7 @@ Imports System.Text
 Imports LibLorbeto.Compat
 Imports LibLorbeto.Globals
 
-Namespace LibLorbeto.TaldeFen
+Namespace LibLorbeto.Mail
 	''' <summary>
 	''' One list of servers, loaded from and saved to a single XML file. Accounts refer to its
 	''' entries by ID.

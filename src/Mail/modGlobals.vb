@@ -1,4 +1,4 @@
-Namespace LibLorbeto.TaldeFen
+Namespace LibLorbeto.Mail
 Public Module modGlobals
 
     ''' <summary>

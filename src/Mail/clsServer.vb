@@ -1,6 +1,6 @@
 Imports LibLorbeto.Globals
 
-Namespace LibLorbeto.TaldeFen
+Namespace LibLorbeto.Mail
     ''' <summary>
     ''' One incoming or outgoing server. The user name and password are held decrypted in memory and
     ''' written encrypted by DataAsXML.

@@ -1,4 +1,4 @@
-Namespace LibLorbeto.TaldeFen
+Namespace LibLorbeto.Mail
 ''' <summary>
 ''' Thin wrappers over the shared POP3 and SMTP server lists that the clsAccounts constructor
 ''' assigns.

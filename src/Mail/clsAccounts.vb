@@ -2,7 +2,7 @@ Imports System.Text
 Imports LibLorbeto.Compat
 Imports LibLorbeto.Globals
 
-Namespace LibLorbeto.TaldeFen
+Namespace LibLorbeto.Mail
 	''' <summary>
 	''' Accounts are kept in one ordered collection keyed by the ID as a string. SaveAccounts writes
 	''' them in this order, and the active-account walk follows it.
