@@ -178,8 +178,7 @@ Namespace LibLorbeto
         Public Function UploadFile(ByVal sFileName As String) As Boolean
             If Connected() Then
                 'File only, place in current working folder
-                Dim RP As String = cFile.AddForwardSlashIfMissing(FTP.GetWorkingDirectory())
-                Return (UploadFile(sFileName, RP))
+                Return UploadFile(sFileName, cFile.AddForwardSlashIfMissing(FTP.GetWorkingDirectory()))
             Else
                 MessageString = "Not connected"
                 Return False

@@ -53,8 +53,6 @@ Namespace LibLorbeto.Mail
         End Sub
         Public Function CreateFromXML(XMLData As String) As Boolean
 
-            Dim bResult As Boolean = False
-
             Call Clear()
             ID = cXML.ExtractInt(XMLData, "<ID>", "</ID>")
             POPID = cXML.ExtractInt(XMLData, "<POPID>", "</POPID>")
@@ -64,9 +62,8 @@ Namespace LibLorbeto.Mail
             DisplayName = cXML.ExtractString(XMLData, "<DisplayName>", "</DisplayName>")
             CheckAcc = cXML.ExtractBool(XMLData, "<CheckAcc>", "</CheckAcc>")
             StopAtLast = cXML.ExtractBool(XMLData, "<StopAtLast>", "</StopAtLast>")
-            bResult = True
 
-            Return bResult
+            Return True
 
         End Function
 
@@ -76,7 +73,7 @@ Namespace LibLorbeto.Mail
         ''' </summary>
         Public Function DataAsXML() As String
 
-            Dim strResult As String, strTemp As String
+            Dim strTemp As String
             Dim sbText As New System.Text.StringBuilder
 
             sbText.AppendLine(vbTab & "<Account>")
@@ -100,8 +97,7 @@ Namespace LibLorbeto.Mail
 
             sbText.Append(vbTab & "</Account>")
 
-            strResult = sbText.ToString
-            Return strResult
+            Return sbText.ToString
 
         End Function
     End Class

@@ -150,15 +150,14 @@ Namespace LibLorbeto.Mail
 		''' </summary>
 		Public Function Delete(ByVal ID As Integer) As Boolean
 
-			Dim bResult As Boolean, strID As String
+			Dim strID As String
 
 			strID = CStr(ID)
 			If colServers.Contains(strID) Then
 				colServers.Remove(strID)
 			End If
-			bResult = True
 
-			Return bResult
+			Return True
 
 		End Function
 		Public Function ServerByTitle(ByVal Title As String) As clsServer
