@@ -102,8 +102,6 @@ Start:
             Dim CurrentString As String = ""
             Dim CurrentChar As Char
             Dim myOut As New System.Text.StringBuilder
-            Dim sOut As String
-            sOut = ""
 
             Try
                 For i = 1 To SafeWrappedString.Length
@@ -122,9 +120,7 @@ Start:
 
             End Try
 
-            sOut = myOut.ToString()
-
-            Return sOut
+            Return myOut.ToString()
         End Function
 
         Public Function Unobfuscate(ByVal MangledString As String) As String

@@ -42,14 +42,14 @@ Public Class clsEncrypt
     Public Function EncryptW(ByVal StringToEnCrypt As String) As String
         Dim sTmp As New Text.StringBuilder
         Dim T As Integer
-        Dim suppressinlinewarning As Char
+        Dim ThisChar As Char
         '... Check every character for illegal characters
 
         Try
             StringToEnCrypt = Web.HttpUtility.HtmlEncode(StringToEnCrypt)
             For T = 0 To StringToEnCrypt.Length - 1
-                suppressinlinewarning = CType(StringToEnCrypt(T), Char)
-                sTmp.Append(CompatStd.Format(AscW(CStr(suppressinlinewarning)), "00000"))
+                ThisChar = StringToEnCrypt(T)
+                sTmp.Append(CompatStd.Format(AscW(ThisChar), "00000"))
             Next
 
             '' ... Try next line with Chr... it will help to avoid translation issues!
@@ -80,13 +80,13 @@ Public Class clsEncrypt
 
     Private Function SafeWrapW(ByVal EncryptedString As String) As String
         Dim T As Integer
-        Dim suppressinlinewarning As Char
+        Dim ThisChar As Char
         Dim sTmp As New Text.StringBuilder
 
         Try
             For T = 0 To EncryptedString.Length - 1
-                suppressinlinewarning = CType(EncryptedString(T), Char)
-                sTmp.Append("<" & AscW(CStr(suppressinlinewarning)) & ">")
+                ThisChar = EncryptedString(T)
+                sTmp.Append("<" & AscW(ThisChar) & ">")
 
             Next
 

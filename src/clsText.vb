@@ -110,18 +110,15 @@ Public Class clsText
     End Function
 
     Public Function ToUpper(strSrc As String) As String
-        Dim strRes As String = strSrc.ToUpper
-        Return strRes
+        Return strSrc.ToUpper
     End Function
 
     Public Function ToLower(strSrc As String) As String
-        Dim strRes As String = strSrc.ToLower
-        Return strRes
+        Return strSrc.ToLower
     End Function
 
     Public Function AddDoubleQuotes(ByVal BareString As String) As String
-        Dim Res As String = DblQuote & BareString & DblQuote
-        Return Res
+        Return DblQuote & BareString & DblQuote
     End Function
 
     ''' <summary>
@@ -137,14 +134,12 @@ Public Class clsText
     End Function
 
     Public Function AddQuotes(ByVal BareString As String) As String
-        Dim Res As String = DblQuote & BareString & DblQuote
-        Return Res
+        Return DblQuote & BareString & DblQuote
     End Function
 
     Public Function RemoveQuotes(ByVal StringWithQuotes As String) As String
         ' Every straight double quote is removed, not only those at the ends.
-        Dim Res As String = Replace(StringWithQuotes, DblQuote, "")
-        Return Res
+        Return Replace(StringWithQuotes, DblQuote, "")
     End Function
 
     Public Function AddSingleQuotes(ByVal BareString As String) As String
@@ -211,22 +206,19 @@ Public Class clsText
     ''' <returns>Integer: The location of the child string in the parent string</returns>
     Public Function MyInstr(Parent As String, Child As String) As Long
         ' as InStr, but ignores case
-        Dim Res As Long = InStr(1, Parent, Child, CompareMethod.Text)
-        Return Res
+        Return InStr(1, Parent, Child, CompareMethod.Text)
     End Function
 
     Public Function SubstringLocation(Parent As String, Child As String, Optional StartPos As Integer = 1) As Integer
         ' as InStr, but ignores case
-        Dim Res As Integer = InStr(StartPos, Parent, Child, CompareMethod.Text)
-        Return Res
+        Return InStr(StartPos, Parent, Child, CompareMethod.Text)
     End Function
 
     Public Function SubstringLocationRev(Parent As String, Child As String, Optional StartPos As Integer = 0) As Integer
         ' A StartPos of 0 or less means searching back from the end of Parent.
         If StartPos <= 0 Then StartPos = Len(Parent)
         ' as InStr, but ignores case
-        Dim Res As Integer = InStrRev(Parent, Child, StartPos, CompareMethod.Text)
-        Return Res
+        Return InStrRev(Parent, Child, StartPos, CompareMethod.Text)
     End Function
 
     Public Function RemoveDoubleCharCaseSensitive(strToCheck As String, CharToFind As String) As String
@@ -241,9 +233,7 @@ Public Class clsText
     Public Function TrimCommasAndSpaces(TextString As String) As String
         ' Takes a string and strips all commas & spaces from its beginning and end
 
-        Dim ResString As String = TextString.Trim(" "c, ","c)
-
-        Return ResString
+        Return TextString.Trim(" "c, ","c)
     End Function
 
     Public Function TrimChars(TextString As String, Chars As String) As String
@@ -253,18 +243,16 @@ Public Class clsText
             TestCharArray(intIndex) = Chars.Chars(intIndex)
         Next
 
-        Dim ResString As String = TextString.Trim(TestCharArray)
-        Return ResString
+        Return TextString.Trim(TestCharArray)
     End Function
 
     Public Function TrimQuotes(TextString As String) As String
         Dim TestCharArray(1) As Char
-        TestCharArray(0) = Chr(34)
+        TestCharArray(0) = DblQuote
         TestCharArray(1) = "'"c
 
         ' Any number of straight double and single quotes are trimmed from both ends.
-        Dim ResString As String = TextString.Trim(TestCharArray)
-        Return ResString
+        Return TextString.Trim(TestCharArray)
     End Function
 
     Function RemoveSwearing(ByVal TextString As String) As String
@@ -321,9 +309,7 @@ Public Class clsText
         Dim Pattern = "[" & EscapedChars & "]+$"
 
         ' Replace the matched characters with an empty string
-        Dim Result = RegularExpressions.Regex.Replace(Content, Pattern, "")
-
-        Return Result
+        Return RegularExpressions.Regex.Replace(Content, Pattern, "")
     End Function
 
     Public Function EatFromEnd_Old(Content As String, Chars As String) As String
@@ -354,8 +340,7 @@ Public Class clsText
 
         Dim Junk() As Char = {" ", vbLf, vbCr, "-"}
 
-        Dim Result As String = Content.Trim(Junk)
-        Return Result
+        Return Content.Trim(Junk)
     End Function
 
     Public Function Contains(ByVal StringToSearch As String, ByVal StringToLookFor As String) As Boolean
@@ -385,8 +370,7 @@ Public Class clsText
     End Function
 
     Public Function cTrim(ByVal StringToTrim As String) As String
-        Dim strResult As String = TrimNull(StringToTrim)
-        Return strResult
+        Return TrimNull(StringToTrim)
     End Function
 
     Public Function RemoveCRLFFromBothEndsF(ByVal BodyText As String) As String
@@ -472,28 +456,23 @@ Public Class clsText
 
     Public Function RemoveLFFromEndF(ByVal BodyText As String) As String
         ' Only LF is removed, so "a" CRLF ends as "a" followed by a CR.
-        Dim s As String = System.Text.RegularExpressions.Regex.Replace(BodyText, "[\n]+$", "")
-        Return s
+        Return System.Text.RegularExpressions.Regex.Replace(BodyText, "[\n]+$", "")
     End Function
 
 
     Public Function RemoveLFFromStartF(ByVal BodyText As String) As String
-        Dim s As String = System.Text.RegularExpressions.Regex.Replace(BodyText, "^[\n]+", "")
-        Return s
+        Return System.Text.RegularExpressions.Regex.Replace(BodyText, "^[\n]+", "")
     End Function
 
     Public Function StripCRLFFromStart(ByVal BodyText As String) As String
-        Dim s As String = System.Text.RegularExpressions.Regex.Replace(BodyText, "^[\r\n]+", "")
-        Return s
+        Return System.Text.RegularExpressions.Regex.Replace(BodyText, "^[\r\n]+", "")
     End Function
     Public Function StripCRLFFromEnd(ByVal BodyText As String) As String
-        Dim s As String = System.Text.RegularExpressions.Regex.Replace(BodyText, "[\r\n]+$", "")
-        Return s
+        Return System.Text.RegularExpressions.Regex.Replace(BodyText, "[\r\n]+$", "")
     End Function
 
     Public Function StripCRLFSpaceFromEnd(ByVal BodyText As String) As String
-        Dim s As String = System.Text.RegularExpressions.Regex.Replace(BodyText, "[\r\n ]+$", "")
-        Return s
+        Return System.Text.RegularExpressions.Regex.Replace(BodyText, "[\r\n ]+$", "")
     End Function
 
     Public Function SentenceCase(ByVal TextString As String) As String
@@ -642,8 +621,7 @@ Public Class clsText
 
 
     Public Function RemoveAllSpaces(ByVal StringToAlter As String) As String
-        Dim strRes As String = RemoveAll(StringToAlter, " ")
-        Return strRes
+        Return RemoveAll(StringToAlter, " ")
     End Function
 
     ''' <summary>
@@ -696,13 +674,11 @@ Public Class clsText
     End Function
 
     Public Function RemoveDblCRLF(ByVal StringToAlter As String) As String
-        Dim strRes As String = KeepReplacing(StringToAlter, vbCrLf & vbCrLf, vbCrLf)
-        Return strRes
+        Return KeepReplacing(StringToAlter, vbCrLf & vbCrLf, vbCrLf)
     End Function
 
     Public Function RemoveDblLF(ByVal StringToAlter As String) As String
-        Dim strRes As String = KeepReplacing(StringToAlter, vbLf & vbLf, vbLf)
-        Return strRes
+        Return KeepReplacing(StringToAlter, vbLf & vbLf, vbLf)
     End Function
 
     Public Function KeepReplacing(ByVal StringToAlter As String, ByVal Find As String, ByVal Replacewith As String) As String
@@ -1109,8 +1085,7 @@ Public Class clsText
         Dim strTmp As String = TrimNull(StringToTrim)
         ' TrimNull runs first because Trim does not treat Chr(0) as white space. Otherwise "ab "
         ' followed by Chr(0) would keep its space.
-        Dim strResult As String = strTmp.Trim
-        Return strResult
+        Return strTmp.Trim
     End Function
 
     Public Function TextStringToArray(ByVal strText As String) As String()
