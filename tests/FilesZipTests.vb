@@ -131,37 +131,37 @@ Public Class FilesZipTests
         End Using
         Assert.True(New clsUnZip(zipName).UnPackAll(Path.Combine(Dir, "x")))
         Assert.Equal("A", File.ReadAllText(Path.Combine(Dir, "x", "docs", "a.txt")))
-        Assert.True(New LibLorbeto.ValreVan.clsUnZip(zipName).UnPackAll(Path.Combine(Dir, "y")))
+        Assert.True(New LibLorbeto.Zip.clsUnZip(zipName).UnPackAll(Path.Combine(Dir, "y")))
         Assert.Equal("A", File.ReadAllText(Path.Combine(Dir, "y", "docs", "a.txt")))
     End Sub
 
     <Fact>
-    Public Sub ValreVanZipBackupListAndDelete()
+    Public Sub ZipBackupListAndDelete()
         Dim files As New clsCollection(Of String)
         files.Add(MakeFile("w/a.txt", "a"))
         files.Add(MakeFile("w/b/c.txt", "c"))
         Dim zipName = Path.Combine(Dir, "bak", "backup.zip")
-        Dim bak As New LibLorbeto.ValreVan.clsBackup
+        Dim bak As New LibLorbeto.Zip.clsBackup
         Assert.True(bak.BackupToZip(files, zipName, Path.Combine(Dir, "w")))
         Assert.Equal(zipName, bak.LatestBackupFile)
         Assert.False(bak.BackupToZip(New clsCollection(Of String), Path.Combine(Dir, "none.zip"), Dir))
-        Dim list As New LibLorbeto.ValreVan.clsList
+        Dim list As New LibLorbeto.Zip.clsList
         Assert.Equal({"a.txt", "b/c.txt"}, list.ListFilesInZip(zipName).OrderBy(Function(s) s).ToArray)
-        Dim u As New LibLorbeto.ValreVan.clsUnzipToString
+        Dim u As New LibLorbeto.Zip.clsUnzipToString
         Assert.Equal("c", u.UnzipToString(zipName, "b/c.txt"))
         Assert.Equal({CByte(AscW("a"))}, u.UnzipToBytes(zipName, "a.txt"))
         Assert.Throws(Of FileNotFoundException)(Function() u.UnzipToBytes(zipName, "nope"))
         ' An entry that is missing, or a password, leaves the archive closed for the writes below.
         Assert.ThrowsAny(Of Exception)(Function() u.UnzipToString(zipName, "nope"))
-        Assert.ThrowsAny(Of Exception)(Function() New LibLorbeto.ValreVan.clsUnZip(zipName, "pw"))
-        Dim vz As New LibLorbeto.ValreVan.clsZip(zipName)
+        Assert.ThrowsAny(Of Exception)(Function() New LibLorbeto.Zip.clsUnZip(zipName, "pw"))
+        Dim vz As New LibLorbeto.Zip.clsZip(zipName)
         vz.AddEntries(Path.Combine(Dir, "w"), "txt", Path.Combine(Dir, "w"), False)
         Assert.True(vz.MakeZipFile)
-        Assert.True(New LibLorbeto.ValreVan.clsZipFile().Zip(zipName, MakeFile("w/d.txt", "d"), Path.Combine(Dir, "w")))
-        Dim listed As New LibLorbeto.ValreVan.clsUnZip(zipName)
+        Assert.True(New LibLorbeto.Zip.clsZipFile().Zip(zipName, MakeFile("w/d.txt", "d"), Path.Combine(Dir, "w")))
+        Dim listed As New LibLorbeto.Zip.clsUnZip(zipName)
         Assert.True(listed.UnPack("d.txt", Path.Combine(Dir, "u")))
         Assert.Equal("d", File.ReadAllText(Path.Combine(Dir, "u", "d.txt")))
-        Call New LibLorbeto.ValreVan.clsDelete().DeleteFromZip(zipName, "b/c.txt")
+        Call New LibLorbeto.Zip.clsDelete().DeleteFromZip(zipName, "b/c.txt")
         Assert.Equal({"a.txt", "d.txt"}, list.ListFilesInZip(zipName).OrderBy(Function(s) s).ToArray)
     End Sub
 End Class

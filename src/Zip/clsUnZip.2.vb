@@ -7,7 +7,7 @@ Imports LibLorbeto.Globals
 
 #End Region
 
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
 ''' <summary>
 ''' Reads the entry list once in the constructor. Each extraction opens the zip file again.
 ''' </summary>

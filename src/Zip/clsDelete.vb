@@ -2,7 +2,7 @@ Option Strict On
 Imports System.IO
 Imports System.IO.Compression
 
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
     Public Class clsDelete
 
         ''' <summary>

@@ -6,7 +6,7 @@ Imports System.IO.Compression
 Imports LibLorbeto.Globals
 
 #End Region
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
 ''' <summary>
 ''' Collects entries in memory. Nothing is written until MakeZipFile.
 ''' </summary>

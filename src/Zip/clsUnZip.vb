@@ -2,7 +2,7 @@ Option Strict On
 Imports System.IO.Compression
 Imports LibLorbeto.Globals
 
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
     ''' <summary>
     ''' The entry list is read once at construction. Each extract call reopens the zip file.
     ''' </summary>

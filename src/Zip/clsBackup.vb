@@ -1,6 +1,6 @@
 Option Strict On
 Imports LibLorbeto.Globals
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
     ''' <summary>
     ''' Zips a list of files and remembers the last zip that was written successfully.
     ''' </summary>

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.IO.Compression
 
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
 Public Class clsUnzipToString
 
 

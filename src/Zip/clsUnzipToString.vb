@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.IO.Compression
 Imports System.Text
 
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
     Public Class clsUnzipToString
         ''' <summary>
         ''' A missing entry makes GetEntry return Nothing, and the call throws.

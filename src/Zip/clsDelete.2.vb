@@ -5,7 +5,7 @@ Imports System.IO.Compression
 
 #End Region
 
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
 Public Class clsDelete
 
 

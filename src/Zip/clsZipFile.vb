@@ -1,6 +1,6 @@
 Imports System.IO.Compression
 
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
 Public Class clsZipFile
 
     ''' <summary>

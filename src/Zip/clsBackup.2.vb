@@ -4,7 +4,7 @@ Imports LibLorbeto.Globals
 
 #End Region
 
-Namespace LibLorbeto.ValreVan
+Namespace LibLorbeto.Zip
 Public Class clsBackup
 
 
