@@ -39,12 +39,12 @@ Public Class clsyBook
         ' This procedure converts original source formatting to the character byte codes for yBook
 
         LoadedString = Replace(LoadedString, "[pb]", vbCrLf & "[pb]", 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "<b>", Chr(128), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "</b>", Chr(129), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "<i>", Chr(130), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "</i>", Chr(131), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "<u>", Chr(135), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "</u>", Chr(136), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<b>", Chr(YB1BoldOn), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "</b>", Chr(YB1BoldOff), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<i>", Chr(YB1ItalicsOn), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "</i>", Chr(YB1ItalicsOff), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<u>", Chr(YB1UnderlineOn), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "</u>", Chr(YB1UnderlineOff), 1, -1, CompareMethod.Text)
 
 
         LoadedString = Replace(LoadedString, vbLf & "<P>" & vbLf & vbLf, " " & vbLf & " ", 1, -1, CompareMethod.Text)
@@ -54,24 +54,24 @@ Public Class clsyBook
         LoadedString = Replace(LoadedString, "<BR />", " " & vbLf & " ", 1, -1, CompareMethod.Text)
         LoadedString = Replace(LoadedString, "</ BR>", " " & vbLf & " ", 1, -1, CompareMethod.Text)
         ' Each "[pb]" already has a line break in front of it from the first replacement.
-        LoadedString = Replace(LoadedString, "[pb]", Chr(134))
+        LoadedString = Replace(LoadedString, "[pb]", Chr(YB1NewPage))
         ' Full tags are replaced before the bare prefixes below. Otherwise "<P ALIGN=CENTER" would
         ' match first and leave a stray ">" behind.
-        LoadedString = Replace(LoadedString, "<P ALIGN=""CENTER"">", Chr(132), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "<P ALIGN='CENTER'>", Chr(132), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "<P ALIGN=CENTER>", Chr(132), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "<P ALIGN=""CENTER"" ", Chr(132), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "<P ALIGN=CENTER", Chr(132), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<P ALIGN=""CENTER"">", Chr(YB1Centered), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<P ALIGN='CENTER'>", Chr(YB1Centered), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<P ALIGN=CENTER>", Chr(YB1Centered), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<P ALIGN=""CENTER"" ", Chr(YB1Centered), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<P ALIGN=CENTER", Chr(YB1Centered), 1, -1, CompareMethod.Text)
         ' A title becomes centred and bold: the centre code, then bold on, with bold off at the
         ' close.
-        LoadedString = Replace(LoadedString, "<title>", Chr(132) & Chr(128), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "</title>", Chr(129), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "<c>", Chr(132), 1, -1, CompareMethod.Text)
-        LoadedString = Replace(LoadedString, "<center>", Chr(132), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<title>", Chr(YB1Centered) & Chr(YB1BoldOn), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "</title>", Chr(YB1BoldOff), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<c>", Chr(YB1Centered), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, "<center>", Chr(YB1Centered), 1, -1, CompareMethod.Text)
 
         ' Every LF is tripled, including those added above, so one "<BR>" ends up as a space,
         ' three LFs and a space.
-        LoadedString = Replace(LoadedString, Chr(10), Chr(10) & Chr(10) & Chr(10), 1, -1, CompareMethod.Text)
+        LoadedString = Replace(LoadedString, vbLf, vbLf & vbLf & vbLf, 1, -1, CompareMethod.Text)
 
         ConvertToyBook1Formatting = LoadedString
     End Function
