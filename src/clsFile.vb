@@ -1127,7 +1127,7 @@ Public Class clsFile
         filebit = Replace(filebit, "<", "")
         filebit = Replace(filebit, "|", "")
         filebit = Replace(filebit, SEPCHAR, "")
-        filebit = Replace(filebit, Chr(34), "")
+        filebit = Replace(filebit, ascii_DblQuote, "")
 
         If pathbit = "" Then
             StripBadFileChar = filebit
@@ -1179,7 +1179,7 @@ Public Class clsFile
             If StringToClean = "AUX" Then StringToClean = "AUX1"
             ' Quotes are replaced last, and then surrounding spaces are trimmed, including those
             ' created by the replacements above.
-            StringToClean = Replace(StringToClean, Chr(34), " ").Trim
+            StringToClean = Replace(StringToClean, ascii_DblQuote, " ").Trim
         Catch ex As System.Exception
             cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
         End Try
@@ -1281,11 +1281,9 @@ Public Class clsFile
             ' The caller owns the returned reader and must close it. The result is Nothing on any
             ' failure.
             If IsUnicodeFile(Filename) Then
-                Dim sr As StreamReader = New StreamReader(Filename, System.Text.Encoding.UTF8)
-                Return sr
+                Return New StreamReader(Filename, System.Text.Encoding.UTF8)
             Else
-                Dim sr As StreamReader = New StreamReader(Filename, VB6TextEncoding)
-                Return sr
+                Return New StreamReader(Filename, VB6TextEncoding)
             End If
         Catch ex As System.Exception
             cLog.AddAction(ex, System.Reflection.MethodBase.GetCurrentMethod())
@@ -1304,8 +1302,7 @@ Public Class clsFile
                 ' branches write the same encoding.
                 Return CreateOutputFile(Filename)
             Else
-                Dim sw As StreamWriter = New StreamWriter(Filename, True, VB6TextEncoding)
-                Return sw
+                Return New StreamWriter(Filename, True, VB6TextEncoding)
             End If
 
         Catch ex As System.Exception

@@ -88,9 +88,7 @@ Public Class clsUnZip
     End Function
 
     Public Function Filename(ByVal Index As Integer) As String
-        Dim s As String = ZipFiles.Item(Index).FullName
-
-        Return s
+        Return ZipFiles.Item(Index).FullName
     End Function
 
     ''' <summary>

@@ -460,7 +460,7 @@ Public Class clsCreateEpub
     Private Function ExtractChapterTitle(ByVal HTML As String) As String
 
         ' Convert all double quotes in the html to single quotes
-        HTML = Replace(HTML, Chr(34), "'")
+        HTML = Replace(HTML, ascii_DblQuote, "'")
 
         Dim tempResult As String = ""
 
