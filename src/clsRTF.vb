@@ -12,7 +12,7 @@ Public Class clsRTF
     ''' The RTF as plain text, or as bracket markup when ConvertFormatting is set.
     ''' </summary>
     Public Function RtfToPlainText(ByVal strRTF As String, ByVal ConvertFormatting As Boolean) As String
-        Return VALRIRA.modStripRTF.StripRichTextFormat(Me, strRTF, ConvertFormatting)
+        Return RTFConversion.modStripRTF.StripRichTextFormat(Me, strRTF, ConvertFormatting)
     End Function
 End Class
 End Namespace

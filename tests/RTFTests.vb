@@ -1,5 +1,5 @@
 Imports System.Drawing
-Imports LibLorbeto.VALRIRA
+Imports LibLorbeto.RTFConversion
 Imports LibLorbeto.cColours
 
 Public Class RTFTests

@@ -1,4 +1,4 @@
-Imports LibLorbeto.ZalveRix
+Imports LibLorbeto.Spell
 
 Public Class SpellLangTests
     Inherits TempFolderTest

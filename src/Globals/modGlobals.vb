@@ -13,7 +13,7 @@ Public Module modGlobals
     Public cRTF As New clsRTF
     Public cHTML As New clsHTML
     Public cSettings As New clsSettings
-    Public cSpell As New ZalveRix.clsSpell
+    Public cSpell As New Spell.clsSpell
     Public cWWW As New clsWWW
     Public cEncrypt As New clsEncrypt
     Public cDecrypt As New clsDecrypt

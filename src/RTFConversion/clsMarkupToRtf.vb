@@ -3,7 +3,7 @@ Option Explicit On
 Imports System.Globalization
 Imports System.Text
 
-Namespace LibLorbeto.VALRIRA
+Namespace LibLorbeto.RTFConversion
     ''' <summary>
     ''' Converts bracket-tag markup to RTF, or to plain text with known tags removed. A new
     ''' converter is built per call, so no state is shared between conversions.

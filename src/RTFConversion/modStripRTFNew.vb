@@ -1,4 +1,4 @@
-Namespace LibLorbeto.VALRIRA
+Namespace LibLorbeto.RTFConversion
 Public Module modStripRTFNew
 
     Private cStripRTF As New RtfToMarkup

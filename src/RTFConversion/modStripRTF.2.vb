@@ -4,7 +4,7 @@ Imports System.Math
 Imports LibLorbeto.Compat
 Imports LibLorbeto.Globals
 
-Namespace LibLorbeto.VALRIRA
+Namespace LibLorbeto.RTFConversion
 
 ''' <summary>
 ''' Converts RTF to plain text one regex token at a time. When ConvertFormatting is on it emits [b],

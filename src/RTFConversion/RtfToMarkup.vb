@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.Text
 Imports System.Text.RegularExpressions
 
-Namespace LibLorbeto.VALRIRA
+Namespace LibLorbeto.RTFConversion
     ''' <summary>
     ''' Converts one RTF string to bracket-tag markup. Each call builds a new RtfParser, because a
     ''' parser keeps its position, stack and output and can run only once.

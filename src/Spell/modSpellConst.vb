@@ -1,6 +1,6 @@
 Imports LibLorbeto.Compat
 
-Namespace LibLorbeto.ZalveRix
+Namespace LibLorbeto.Spell
 Public Module modSpellConst
     ''' <summary>
     ''' Together with ExtraPunctuationChars, this is the default set that triggers cleaning.

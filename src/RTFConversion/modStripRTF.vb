@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 Imports LibLorbeto.Compat
 Imports LibLorbeto.Globals
 
-Namespace LibLorbeto.VALRIRA
+Namespace LibLorbeto.RTFConversion
 ''' <summary>
 ''' Converts RTF to text with [b], [i], [u], [s], [l], [r], [c] and [hN] markup. The lookup tables
 ''' and the ISO encoding are module-level state shared by every call. An \f keyword replaces ISO,

@@ -1,6 +1,6 @@
 Imports LibLorbeto.Globals
 
-Namespace LibLorbeto.ZalveRix
+Namespace LibLorbeto.Spell
 Public Module modSpellCheckRTF
     ''' <summary>
     ''' With no dictionaries this returns nothing rather than flagging every word. Positions refer

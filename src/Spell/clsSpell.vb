@@ -1,7 +1,7 @@
 Imports LibLorbeto.Compat
 Imports LibLorbeto.Globals
 
-Namespace LibLorbeto.ZalveRix
+Namespace LibLorbeto.Spell
 ''' <summary>
 ''' One word list loaded from one file. AddNewWord appends to that file, so it does nothing until
 ''' LoadDict has set a file name.
