@@ -193,12 +193,10 @@ Public Class clsHTML
         Return System.Web.HttpUtility.HtmlEncode(StringToStrip)
     End Function
     Public Function ConvertHTMLToChar(ByVal StringToStrip As String) As String
-        Dim result As String = System.Web.HttpUtility.HtmlDecode(StringToStrip)
-        Return result
+        Return System.Web.HttpUtility.HtmlDecode(StringToStrip)
     End Function
     Public Function ConvertCharToHTML(ByVal StringToStrip As String) As String
-        Dim result As String = System.Web.HttpUtility.HtmlEncode(StringToStrip)
-        Return result
+        Return System.Web.HttpUtility.HtmlEncode(StringToStrip)
     End Function
     Public Function TrimHeadTagsF(ByVal LoadedString As String) As String
         ' This trim is used for safer insertion into the blog editor, as the div tags introduced by the blog editor

@@ -214,7 +214,7 @@ Namespace LibLorbeto.RTFConversion
                         ' ';' has no components and adds nothing, so \highlightN lines up with
                         ' _colourTable(N). For example, "{\colortbl;\red255\green255\blue0;}"
                         ' gives [Nothing, (255,255,0)], and \highlight1 maps to markup 1.
-                        _colourTable.Add(CType(Nothing, RtfColour))
+                        _colourTable.Add(Nothing)
 
                         Dim red As Integer = 0
                         Dim green As Integer = 0
