@@ -21,12 +21,12 @@ Namespace LibLorbeto.Compat
         Public Function [Split](ByVal String1 As String, ByVal String2 As String, Count As Integer, ByVal CaseSensitive As Boolean) As String()
             ' Count is the most parts given back, in both branches.
             If CaseSensitive Then
-                Return String1.Split(New String() {String2}, CType(Count, Int32), StringSplitOptions.None)
+                Return String1.Split(New String() {String2}, Count, StringSplitOptions.None)
             End If
-            Return New Regex(Regex.Escape(String2), RegexOptions.IgnoreCase).Split(String1, CType(Count, Int32))
+            Return New Regex(Regex.Escape(String2), RegexOptions.IgnoreCase).Split(String1, Count)
         End Function
         Public Function [Split](ByVal String1 As String, ByVal String2 As String, Count As Integer) As String()
-            Return String1.Split(New String() {String2}, CType(Count, Int32), StringSplitOptions.None)
+            Return String1.Split(New String() {String2}, Count, StringSplitOptions.None)
         End Function
         Public Function [Split](ByVal StringToSplit As String, ByVal Separators As String) As String()
             Return StringToSplit.Split(New String() {Separators}, StringSplitOptions.None)
@@ -42,7 +42,7 @@ Namespace LibLorbeto.Compat
             Dim mySepLen As Integer
             Dim colBoundaries As ObjectModel.Collection(Of Integer)
             Dim myStart As Integer
-            Dim strMe As Long
+            Dim myBoundaryCount As Long
             Dim strMyString As String
             Dim myTmpColSplit As clsCollection(Of String)
 
@@ -72,25 +72,25 @@ Namespace LibLorbeto.Compat
                         colBoundaries.Add(myResult)
                     End If
                 Loop While myResult <> 0
-                colBoundaries.Add(strData.Length - CType(1, Int32))
+                colBoundaries.Add(strData.Length - 1)
 
-                strMe = colBoundaries.Count()
-                If strMe = 0 Then
+                myBoundaryCount = colBoundaries.Count()
+                If myBoundaryCount = 0 Then
                     Return {strData}
                 End If
 
                 myTmpColSplit = New clsCollection(Of String)
                 strMyString = ""
-                myIndexHS = CType(strMe, Int32) - CType(1, Int32)
+                myIndexHS = CType(myBoundaryCount, Int32) - 1
                 myIndex = 0
                 myStart = 0
                 For Each myResult In colBoundaries
                     myLength = myResult - (myStart + 1)
                     '   Trap the final iteration
                     If myIndex < myIndexHS Then
-                        strMyString = strData.Substring(myStart, myLength) & ""
+                        strMyString = strData.Substring(myStart, myLength)
                     Else
-                        strMyString = strData.Substring(myStart) & ""
+                        strMyString = strData.Substring(myStart)
                     End If
                     If strMyString.Length > 0 Or Not RemoveBlankEntries Then myTmpColSplit.Add(strMyString, "", Nothing, Nothing)
                     myIndex += 1
@@ -240,7 +240,6 @@ Namespace LibLorbeto.Compat
                                 Optional ByVal Start As Integer = 1, _
                                 Optional ByVal Count As Integer = -1, _
                                 Optional ByVal CompareMethod As CompareMethod = CompareMethod.Binary) As String
-            Dim myOut As String
             Dim myRegEx As Regex
             Dim myRegExOptions As RegexOptions
             Dim myRepl As String
@@ -250,8 +249,7 @@ Namespace LibLorbeto.Compat
                 If CompareMethod = CompareMethod.Text Then myRegExOptions = myRegExOptions Or RegexOptions.IgnoreCase
                 myRegEx = New Regex(Regex.Escape(Find), myRegExOptions)
                 myRepl = Replacement.Replace("$", "$$")
-                myOut = myRegEx.Replace(input:=Expression, replacement:=myRepl, count:=Count, startat:=Start - 1)
-                Return myOut
+                Return myRegEx.Replace(input:=Expression, replacement:=myRepl, count:=Count, startat:=Start - 1)
             Catch ex As Exception
                 Throw
             End Try
@@ -337,8 +335,7 @@ Namespace LibLorbeto.Compat
             Dim myRV As Boolean = False
             Try
                 If Int32.TryParse(strToCheck, Nothing) Then
-                    myRV = True
-                    Return myRV
+                    Return True
                 End If
             Catch ex1 As Exception
                 cLog.AddAction(ex1, System.Reflection.MethodBase.GetCurrentMethod)
@@ -360,7 +357,7 @@ Namespace LibLorbeto.Compat
             Return myRV
         End Function
         Public Function Space(ByVal HowMany As Integer) As String
-            Return New String(CType(" ", Char), HowMany)
+            Return New String(" "c, HowMany)
         End Function
         Public Function IsNullOrWhiteSpace(ByVal strContent As String) As Boolean
             Return String.IsNullOrWhiteSpace(strContent)

@@ -1,6 +1,6 @@
 Namespace LibLorbeto.Globals
 ''' <summary>
-''' The shared instances the library's routines use. The shared clsXml is cXMl in modXMLGlobal.
+''' The shared instances the library's routines use. The shared clsXml is cXML in modXMLGlobal.
 ''' </summary>
 Public Module modGlobals
     Public cLog As New clsLog

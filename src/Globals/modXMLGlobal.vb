@@ -3,6 +3,6 @@ Public Module modXMLGlobal
     ''' <summary>
     ''' One clsXml instance shared by every caller of this module.
     ''' </summary>
-    Public cXMl As New LibLorbeto.XMLClasses.clsXml
+    Public cXML As New LibLorbeto.XMLClasses.clsXml
 End Module
 End Namespace

@@ -65,12 +65,12 @@ Public Module modTestSuite
         'get new version result (return both string and tag)
         Dim coll1 As New clsCollection(Of String)
         Dim coll2 As New clsCollection(Of String)
-        Dim tmp1 As String = TestStringXML
+        Dim strOrig As String = TestStringXML
         Dim OutString As String
         Dim OutStringOld As String
-        cXML.ExtractAllBetween(tmp1, "<WC>", "</WC>", coll1, False)
+        cXML.ExtractAllBetween(strOrig, "<WC>", "</WC>", coll1, False)
         'get archive version result (return both string and tag)
-        cXML.ExtractAllBetweenOld(tmp1, "<WC>", "</WC>", coll2, False)
+        cXML.ExtractAllBetweenOld(strOrig, "<WC>", "</WC>", coll2, False)
         OutString = cCol.CollectionToString(coll1)
         OutStringOld = cCol.CollectionToString(coll2)
         ' Emptying the collections means the second pass's output is not mixed with the first
@@ -78,48 +78,48 @@ Public Module modTestSuite
         coll1.Clear()
         coll2.Clear()
         'get new version result (return string only)
-        cXML.ExtractAllBetween(tmp1, "<WC>", "</WC>", coll1, True, True)
+        cXML.ExtractAllBetween(strOrig, "<WC>", "</WC>", coll1, True, True)
         'get archive version result (return string only)
-        cXML.ExtractAllBetweenOld(tmp1, "<WC>", "</WC>", coll2, True, True)
+        cXML.ExtractAllBetweenOld(strOrig, "<WC>", "</WC>", coll2, True, True)
 
         OutString &= cCol.CollectionToString(coll1)
         OutStringOld &= cCol.CollectionToString(coll2)
-        Return GetResults("ExtractAllBetween", tmp1, OutStringOld, OutString)
+        Return GetResults("ExtractAllBetween", strOrig, OutStringOld, OutString)
     End Function
 
     Private Function RunTestStripNonAlphaFromStart() As String
-        Dim tmp1 As String = TestStringFancyQuotes
-        Dim tmp2 As String = cText.RemoveNonAlphaFromStart(tmp1, False)
-        Dim tmp3 As String = cText.RemoveNonAlphaFromStart_Old(tmp1)
-        Return GetResults("Strip non alpha from start ", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringFancyQuotes
+        Dim strNew As String = cText.RemoveNonAlphaFromStart(strOrig, False)
+        Dim strOld As String = cText.RemoveNonAlphaFromStart_Old(strOrig)
+        Return GetResults("Strip non alpha from start ", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestStripNonAlphaUnderscore(ByVal RetainUnderScore As Boolean) As String
-        Dim tmp1 As String = TestStringFancyQuotes
-        Dim tmp2 As String = cText.RemoveNonAlphaNumericF(tmp1, RetainUnderScore, False)
-        Dim tmp3 As String = cText.RemoveNonAlphaNumericF_old(tmp1, RetainUnderScore)
-        Return GetResults("Strip non alpha (RetainUnderScore is " & RetainUnderScore & ") ", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringFancyQuotes
+        Dim strNew As String = cText.RemoveNonAlphaNumericF(strOrig, RetainUnderScore, False)
+        Dim strOld As String = cText.RemoveNonAlphaNumericF_old(strOrig, RetainUnderScore)
+        Return GetResults("Strip non alpha (RetainUnderScore is " & RetainUnderScore & ") ", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestStripNonAlphaWhileKeeping(ByVal KeepString As String) As String
-        Dim tmp1 As String = TestStringFancyQuotes
-        Dim tmp2 As String = cText.RemoveNonAlphaNumericF(tmp1, KeepString, False)
-        Dim tmp3 As String = cText.RemoveNonAlphaNumericF_old(tmp1, KeepString)
-        Return GetResults("Strip non alpha (Keep string is " & KeepString & ") ", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringFancyQuotes
+        Dim strNew As String = cText.RemoveNonAlphaNumericF(strOrig, KeepString, False)
+        Dim strOld As String = cText.RemoveNonAlphaNumericF_old(strOrig, KeepString)
+        Return GetResults("Strip non alpha (Keep string is " & KeepString & ") ", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestStripTags() As String
-        Dim tmp1 As String = TestStringXML
-        Dim tmp2 As String = cText.StripBetweenTagsF(tmp1, "<wc>", "</wc>")
-        Dim tmp3 As String = cText.StripBetweenTagsF_Old(tmp1, "<wc>", "</wc>")
-        Return GetResults("Strip selected tags", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringXML
+        Dim strNew As String = cText.StripBetweenTagsF(strOrig, "<wc>", "</wc>")
+        Dim strOld As String = cText.StripBetweenTagsF_Old(strOrig, "<wc>", "</wc>")
+        Return GetResults("Strip selected tags", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestRemoveIllegalFileChars() As String
-        Dim tmp1 As String = TestStringDirtyFilename
-        Dim tmp2 As String = cFile.RemoveIllegalChars(tmp1)
-        Dim tmp3 As String = cFile.RemoveIllegalCharsOld(tmp1)
-        Return GetResults("Remove Illegal Filename Chars", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringDirtyFilename
+        Dim strNew As String = cFile.RemoveIllegalChars(strOrig)
+        Dim strOld As String = cFile.RemoveIllegalCharsOld(strOrig)
+        Return GetResults("Remove Illegal Filename Chars", strOrig, strOld, strNew)
     End Function
 
     ''' <summary>
@@ -128,16 +128,16 @@ Public Module modTestSuite
     ''' into one report block.
     ''' </summary>
     Private Function RunTestExtractFromTags() As String
-        Dim tmp1 As String = TestStringXML
-        Dim tmp2 As String = cXML.ExtractFromTags(tmp1, "<WCLog>", "</WCLog>", False)
-        Dim tmp3 As String = cXML.ExtractFromTagsOld(tmp1, "<WCLog>", "</WCLog>", False)
-        Dim strSingle As String = GetResults("Extract From Tags", tmp1, tmp3, tmp2)
-        tmp2 = cXML.ExtractFromTags(tmp1, "<WC>", "</WC>", False)
-        tmp3 = cXML.ExtractFromTagsOld(tmp1, "<WC>", "</WC>", False)
-        Dim strMulti As String = GetResults("Extract From Tags (multiple present)", tmp1, tmp3, tmp2)
-        tmp2 = cXML.ExtractFromTags(tmp1, "<WCLog>", "</WCLog>", True)
-        tmp3 = cXML.ExtractFromTagsOld(tmp1, "<WCLog>", "</WCLog>", True)
-        Dim strWith As String = GetResults("Extract With Tags", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringXML
+        Dim strNew As String = cXML.ExtractFromTags(strOrig, "<WCLog>", "</WCLog>", False)
+        Dim strOld As String = cXML.ExtractFromTagsOld(strOrig, "<WCLog>", "</WCLog>", False)
+        Dim strSingle As String = GetResults("Extract From Tags", strOrig, strOld, strNew)
+        strNew = cXML.ExtractFromTags(strOrig, "<WC>", "</WC>", False)
+        strOld = cXML.ExtractFromTagsOld(strOrig, "<WC>", "</WC>", False)
+        Dim strMulti As String = GetResults("Extract From Tags (multiple present)", strOrig, strOld, strNew)
+        strNew = cXML.ExtractFromTags(strOrig, "<WCLog>", "</WCLog>", True)
+        strOld = cXML.ExtractFromTagsOld(strOrig, "<WCLog>", "</WCLog>", True)
+        Dim strWith As String = GetResults("Extract With Tags", strOrig, strOld, strNew)
         Return strSingle & vbNewLine & strMulti & vbNewLine & strWith
     End Function
 
@@ -146,73 +146,73 @@ Public Module modTestSuite
     ''' whole block.
     ''' </summary>
     Private Function RunTestWordCount() As String
-        Dim tmp1 As String = TestStringFancyQuotes
-        Dim tmp2 = "Wordcount: " & cText.Wordcount(tmp1) & vbNewLine &
-                "No Comments: " & cText.Wordcount(tmp1, True, False) & vbNewLine &
-                "Join Hyphens: " & cText.Wordcount(tmp1, False, True)
-        Dim tmp3 = "Wordcount: " & cText.WordcountOld(tmp1) & vbNewLine &
-                "No Comments: " & cText.WordcountOld(tmp1, True, False) & vbNewLine &
-                "Join Hyphens: " & cText.WordcountOld(tmp1, False, True)
-        Return GetResults("Wordcount", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringFancyQuotes
+        Dim strNew = "Wordcount: " & cText.Wordcount(strOrig) & vbNewLine &
+                "No Comments: " & cText.Wordcount(strOrig, True, False) & vbNewLine &
+                "Join Hyphens: " & cText.Wordcount(strOrig, False, True)
+        Dim strOld = "Wordcount: " & cText.WordcountOld(strOrig) & vbNewLine &
+                "No Comments: " & cText.WordcountOld(strOrig, True, False) & vbNewLine &
+                "Join Hyphens: " & cText.WordcountOld(strOrig, False, True)
+        Return GetResults("Wordcount", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestEatFromEnd() As String
-        Dim tmp1 As String = TestStringFancyQuotes
-        Dim tmp2 As String = cText.EatFromEnd(tmp1, " */")
-        Dim tmp3 As String = cText.EatFromEnd_Old(tmp1, " */")
-        Return GetResults("Eat from end ( */)", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringFancyQuotes
+        Dim strNew As String = cText.EatFromEnd(strOrig, " */")
+        Dim strOld As String = cText.EatFromEnd_Old(strOrig, " */")
+        Return GetResults("Eat from end ( */)", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestStringInString() As String
-        Dim tmp1 As String = TestStringXML
-        Dim tmp2 = "<wc> count: " & cText.CountStringInString(tmp1, "<wc>", CompatStd.CompareMethod.Text)
-        Dim tmp3 = "<wc> count: " & cText.CountStringInStringOld(tmp1, "<wc>", CompatStd.CompareMethod.Text)
-        Return GetResults("Count Strings in string", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringXML
+        Dim strNew = "<wc> count: " & cText.CountStringInString(strOrig, "<wc>", CompatStd.CompareMethod.Text)
+        Dim strOld = "<wc> count: " & cText.CountStringInStringOld(strOrig, "<wc>", CompatStd.CompareMethod.Text)
+        Return GetResults("Count Strings in string", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestCRLF() As String
-        Dim tmp1 As String = TestStringFancyQuotes
-        Dim tmp2 As String = cText.StripCRLF(tmp1)
-        Dim tmp3 As String = cText.StripCRLFOld(tmp1)
-        Return GetResults("Strip all CRLF", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringFancyQuotes
+        Dim strNew As String = cText.StripCRLF(strOrig)
+        Dim strOld As String = cText.StripCRLFOld(strOrig)
+        Return GetResults("Strip all CRLF", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestCRLFToSpaces() As String
-        Dim tmp1 As String = TestStringFancyQuotes
-        Dim tmp2 As String = cText.CRLFToSpaces(tmp1)
-        Dim tmp3 As String = cText.CRLFToSpacesOld(tmp1)
-        Return GetResults("CRLF to spaces", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringFancyQuotes
+        Dim strNew As String = cText.CRLFToSpaces(strOrig)
+        Dim strOld As String = cText.CRLFToSpacesOld(strOrig)
+        Return GetResults("CRLF to spaces", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestStripSingle() As String
-        Dim tmp1 As String = TestStringSingleQuotesWrapped
-        Dim tmp2 As String = cText.StripSingleQuotes(tmp1)
-        Dim tmp3 As String = cText.StripSingleQuotesOld(tmp1)
-        Return GetResults("RemoveEnclosingSingleQuotes", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringSingleQuotesWrapped
+        Dim strNew As String = cText.StripSingleQuotes(strOrig)
+        Dim strOld As String = cText.StripSingleQuotesOld(strOrig)
+        Return GetResults("RemoveEnclosingSingleQuotes", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestStripDouble() As String
-        Dim tmp1 As String = TestStringDoubleQuotesWrapped
-        Dim tmp2 As String = cText.StripDblQuotes(tmp1)
-        Dim tmp3 As String = cText.StripDblQuotesOld(tmp1)
-        Return GetResults("RemoveEnclosingDoubleQuotes", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringDoubleQuotesWrapped
+        Dim strNew As String = cText.StripDblQuotes(strOrig)
+        Dim strOld As String = cText.StripDblQuotesOld(strOrig)
+        Return GetResults("RemoveEnclosingDoubleQuotes", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestFancyQuotes() As String
-        Dim tmp1 As String = TestStringFancyQuotes
-        Dim tmp2 As String = cText.ConvertFancyQuotes(tmp1)
-        Dim tmp3 As String = cText.ConvertFancyQuotesOld(tmp1)
-        Return GetResults("Convert Fancy Quotes", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringFancyQuotes
+        Dim strNew As String = cText.ConvertFancyQuotes(strOrig)
+        Dim strOld As String = cText.ConvertFancyQuotesOld(strOrig)
+        Return GetResults("Convert Fancy Quotes", strOrig, strOld, strNew)
     End Function
 
     Private Function RunTestRemovePunctuation() As String
-        Dim tmp1 As String = TestStringFancyQuotes
-        Dim tmp2 As String = cText.RemoveAllPunctuation(tmp1)
-        Dim tmp3 As String = cText.RemoveAllPunctuationOld(tmp1)
-        Dim strOut As String = GetResults("Remove Punctuation", tmp1, tmp3, tmp2)
-        tmp2 = cText.RemoveAllPunctuation(tmp1, "-_")
-        tmp3 = cText.RemoveAllPunctuationOld(tmp1, "-_")
-        strOut &= vbNewLine & GetResults("Remove Selected Punctuation", tmp1, tmp3, tmp2)
+        Dim strOrig As String = TestStringFancyQuotes
+        Dim strNew As String = cText.RemoveAllPunctuation(strOrig)
+        Dim strOld As String = cText.RemoveAllPunctuationOld(strOrig)
+        Dim strOut As String = GetResults("Remove Punctuation", strOrig, strOld, strNew)
+        strNew = cText.RemoveAllPunctuation(strOrig, "-_")
+        strOld = cText.RemoveAllPunctuationOld(strOrig, "-_")
+        strOut &= vbNewLine & GetResults("Remove Selected Punctuation", strOrig, strOld, strNew)
         Return strOut
     End Function
 
